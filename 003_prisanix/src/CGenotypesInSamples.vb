@@ -104,6 +104,7 @@ Public Class CGenotypesInSamples
 
     Public ReadOnly Property AlleleFrequenciesRM As Double(,,)
         Get
+            Dim loc As Integer
             If mAlleleFrequenciesRM Is Nothing Then
                 ' Example: count 3, 10 genes, 4 alleles give 3.25 / 11 = 0.295. The numerators
                 ' over all k alleles add to n + 1, so each row sums to 1; with no genes each value
@@ -128,6 +129,7 @@ Public Class CGenotypesInSamples
     End Property
 
     Public Function AlleleCountsToString() As String
+        Dim loc As Integer
         Dim comp As New System.Text.StringBuilder
         For loc = 0 To NLoci - 1
             comp.Append("Locus: " + Me.mLocusIDs(loc) + vbNewLine)
@@ -242,6 +244,7 @@ Public Class CGenotypesInSamples
     End Property
 
     Public Function GenotypesToString() As String
+        Dim loc As Integer
         'Returns the Genotypes as a string
 
         Dim allele0, allele1 As Integer
@@ -306,6 +309,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function AlleleIndexesToString() As String
+        Dim loc As Integer
         'Returns the allele indexes of the Genotypes as a string
 
         Dim allele0, allele1 As Integer
@@ -400,6 +404,7 @@ Public Class CGenotypesInSamples
 
     Public ReadOnly Property MaxL_AlleleIDs
         Get
+            Dim loc As Integer
             If mMaxL_AlleleIDs = 0 Then
                 For loc = 0 To NLoci - 1
                     For a = 0 To mNAlleles(loc) - 1
@@ -449,6 +454,7 @@ Public Class CGenotypesInSamples
 
     Public ReadOnly Property LocusIDs() As String()
         Get
+            Dim loc As Integer
             If mLocusIDs Is Nothing Then
                 ReDim mLocusIDs(NLoci - 1)
                 For loc = 0 To NLoci - 1
@@ -473,6 +479,7 @@ Public Class CGenotypesInSamples
 
     Public ReadOnly Property AlleleIDs() As String(,)
         Get
+            Dim loc As Integer
 
             If mAlleleIDs Is Nothing Then
                 ' Default IDs are "1", "2", and so on, one per allele index.
@@ -566,6 +573,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function ReadGENEPOPFile(ByVal strpath As String) As Boolean
+        Dim loc As Integer
         'read a GENEPOP file of genotypes
         'ReadGENEPOPFile = false indicates an error
 
@@ -617,6 +625,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function WriteTAPERFile(ByVal strPath As String) As Boolean
+        Dim loc As Integer
         Dim comp As New System.Text.StringBuilder
         For loc = 0 To NLoci - 1
             For a = 0 To NAlleles(loc) - 1
@@ -637,6 +646,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Sub WriteGENEPOPFile(ByVal strPath As String)
+        Dim loc As Integer
         Dim comp As New System.Text.StringBuilder
 
         'write title
@@ -698,6 +708,7 @@ Public Class CGenotypesInSamples
     End Sub
 
     Public Function WriteSTRUCTUREFile(ByVal strOutFile As String) As Boolean
+        Dim loc As Integer
         Dim comp As New System.Text.StringBuilder
         Dim ind As Integer
 
@@ -887,6 +898,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function HexpLocusAvg() As Double()
+        Dim loc As Integer
         Dim Avg() As Double
         Dim multi As Integer
 
@@ -922,6 +934,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function HexpLocusAvgToString()
+        Dim loc As Integer
         Dim Avg() As Double
         Dim AvgTot As Double
         Dim AvgOfAvg As Double
@@ -944,6 +957,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function HexpToString() As String
+        Dim loc As Integer
         Dim Avg() As Double ' by locus
         Dim AvgPop() As Double ' by population
         Dim comp As New System.Text.StringBuilder
@@ -995,6 +1009,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function HexpGlobal() As Double
+        Dim loc As Integer
         Dim Htot As Double
         Dim multi As Integer
         For pop = 0 To mNPops - 1
@@ -1013,6 +1028,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function D_AllelesShared_PopToPop(ByVal intMethod As Integer) As Double(,)
+        Dim loc As Integer
         'Output from this 'D' is just 1-PAS
         Dim DPair As Double
         Dim D(NPops - 1, NPops - 1) As Double
@@ -1073,6 +1089,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function PAllelesShared_IndToInd(ByVal intMethod As Integer) As Double(,)
+        Dim loc As Integer
         Dim intPop1, intPop2 As Integer
         Dim intInd1, intInd2 As Integer
         Dim PAS(NIndsTotal - 1, NIndsTotal - 1) As Double
@@ -1128,6 +1145,7 @@ Public Class CGenotypesInSamples
     ''' more loci weigh more. The diagonal stays 0.
     ''' </summary>
     Public Function PAllelesShared_PopToPop(ByVal intMethod As Integer) As Double(,)
+        Dim loc As Integer
 
         Dim multi(,) As Integer
         Dim PAllelesShared(,) As Double
@@ -1182,6 +1200,7 @@ Public Class CGenotypesInSamples
     End Function
 
     Public Function D_AllelesShared(ByVal intMethod As Integer) As Double(,)
+        Dim loc As Integer
         Dim nIndsSum As Integer
         For pop1 = 0 To NPops - 1
             nIndsSum += NIndsPerPop(pop1)
@@ -1331,6 +1350,7 @@ Public Class CGenotypesInSamples
     ''' genes in both populations are used.
     ''' </summary>
     Public Function Ds() As Double(,)
+        Dim loc As Integer
         'estimate Nei's 1972 standard genetic distance (Ds) between all pairs of populations
         'the value = 9999 if the second population has no homozygosity estimate
 
@@ -1404,6 +1424,7 @@ Public Class CGenotypesInSamples
     ''' caller. Example: A = 0.3 and Jx = 0.6 give -ln 0.5 = 0.693.
     ''' </summary>
     Public Function DsBottleneck(ByVal Jx As Double) As Double(,)
+        Dim loc As Integer
 
         Dim allele As Integer
         Dim A, Ajx As Double
@@ -1502,6 +1523,7 @@ Public Class CGenotypesInSamples
     ''' lacks either copy are skipped.
     ''' </summary>
     Public Function PIndFromPops() As Double(,)
+        Dim loc As Integer
         'estimate log(PIndFromPops), pair-wise, for each population combination
         Dim P(NPops - 1, NPops - 1) As Double ' p(Ind) in pop2 = compared to pop1
         Dim multi As Integer
@@ -1572,6 +1594,7 @@ Public Class CGenotypesInSamples
     ''' with OriginalData.
     ''' </summary>
     Public Sub MakeMaximallyDifferentiated(ByVal OriginalData As CGenotypesInSamples)
+        Dim loc As Integer
         With Me
             .mNLoci = OriginalData.NLoci
             .mNPops = OriginalData.NPops
@@ -1857,6 +1880,7 @@ NextAllele:
 
 
     Public Function MissingDataCountsToString() As String
+        Dim loc As Integer
         'returns a string with the number of individuals with missing data in each population at each locus
         Dim allLoci As String
         Dim allPop As String
@@ -2412,6 +2436,7 @@ NextAllele:
     End Function
 
     Public Sub RemoveAllelesWithZeroCount()
+        Dim loc As Integer
         'This sub goes through each locus and removes any allele that has a count of zero
         'It also reassigns the allele indexes, so that the first allele has an index of 0, etc.
 
@@ -2760,13 +2785,13 @@ MakeBootstrap:
 
         Dim GenDist As PopulationGenetics.GeneticDistanceID
         GenDist = PopulationGenetics.DistanceIDSelectedByUser()
-        If Not GenDist = PopulationGenetics.GeneticDistanceID.None Then
+        If Not GenDist = PopulationGenetics.GeneticDistanceID.NoneSelected Then
             GeneticDistanceSelectedByUser = GeneticDistance(GenDist)
         End If
     End Function
 
     ''' <summary>
-    ''' Any ID not listed, including None, returns Nothing.
+    ''' Any ID not listed, including NoneSelected, returns Nothing.
     ''' </summary>
     Public Function GeneticDistance(ByVal GenDist As PopulationGenetics.GeneticDistanceID) As Double(,)
         'outputs the matrix of pairwise genetic distances, given an integer to represent the
@@ -2840,6 +2865,7 @@ MakeBootstrap:
     End Function
 
     Public Function AlleleFrequenciesToString(Optional ByVal strFormat As String = "0.00") As String
+        Dim loc As Integer
         Dim comp As New System.Text.StringBuilder
         Dim longestLocName As Integer
         Dim longestPopName As Integer

@@ -206,12 +206,12 @@ Public Class CMigrationHistory
         'Get Sample Name
         str = "ID="
         str = ArrayProcedures.Arrays_StringFromArrayBeginningWith(strFileArray, str)
-        VariableName = Strings.Strings_StringAfterString(str, "=", False)
+        VariableName = StringProcedures.Strings_StringAfterString(str, "=", False)
         strLocusName = VariableName
 
         str = "NUMBER OF SAMPLES="
         str = ArrayProcedures.Arrays_StringFromArrayBeginningWith(strFileArray, str)
-        VariableName = Strings.Strings_StringAfterString(str, "=", False)
+        VariableName = StringProcedures.Strings_StringAfterString(str, "=", False)
         ' CLng throws on text that is not numeric.
         NSamples = CLng(VariableName)
         If (NSamples = 0) Then
@@ -222,14 +222,14 @@ Public Class CMigrationHistory
         'Get Number of Loci
         Found = ArrayProcedures.Arrays_IndexOfStringBeginningWithString(strFileArray, "NUMBER OF LOCI=")
         str = strFileArray(Found)
-        VariableName = Strings.Strings_StringAfterString(str, "=", False)
+        VariableName = StringProcedures.Strings_StringAfterString(str, "=", False)
         NLoci = CLng(VariableName)
 
         'Get Mutation Model
         Found = ArrayProcedures.Arrays_IndexOfStringBeginningWithString(strFileArray, "MUTATION MODEL=")
         str = strFileArray(Found)
         ' strNumberOfLoci holds the mutation model text here. Only IAM and K_IAM are accepted.
-        strNumberOfLoci = Strings.Strings_StringAfterString(str, "MUTATION MODEL=", False)
+        strNumberOfLoci = StringProcedures.Strings_StringAfterString(str, "MUTATION MODEL=", False)
         Select Case (strNumberOfLoci)
             Case "IAM"
             Case "K_IAM"
@@ -251,7 +251,7 @@ Public Class CMigrationHistory
             u = (10 ^ (-CDbl(str)))
         Else
             If Right((str), 4) = "10^-" Then Err.Raise(9999)
-            str = Strings.Strings_StringAfterString(str, "MUTATION RATE=", False)
+            str = StringProcedures.Strings_StringAfterString(str, "MUTATION RATE=", False)
             u = CDbl(str)
         End If
 
@@ -260,10 +260,10 @@ Public Class CMigrationHistory
         str = "NUMBER OF GENES SAMPLED="
         Found = ArrayProcedures.Arrays_IndexOfStringBeginningWithString(strFileArray, str)
         str = strFileArray(Found)
-        strNumberOfGenes = Strings.Strings_StringAfterString(str, "=", False)
+        strNumberOfGenes = StringProcedures.Strings_StringAfterString(str, "=", False)
         ' Comma-separated counts, one per sample, such as "20,30,25" for three samples. Entries
         ' past NSamples are ignored.
-        strGenes = Strings.Strings_SplitStringIntoArray(strNumberOfGenes, ","c, ","c, Chr(0), Chr(0), Chr(0), Chr(0))
+        strGenes = StringProcedures.Strings_SplitStringIntoArray(strNumberOfGenes, ","c, ","c, Chr(0), Chr(0), Chr(0), Chr(0))
         For i = 0 To NSamples - 1
             NGenesPerSample(i) = CInt(strGenes(i))
         Next
@@ -282,8 +282,8 @@ Public Class CMigrationHistory
         For i = 0 To Me.NSamples - 1
             Found = Found + 1
             NextValue = strFileArray(Found)
-            Strings.Strings_GetNextString(NextValue, strPopName, "TAB", "SPACE", "", "", "", "")
-            Strings.Strings_GetNextString(NextValue, strNe, "TAB", "SPACE", "", "", "", "")
+            StringProcedures.Strings_GetNextString(NextValue, strPopName, "TAB", "SPACE", "", "", "", "")
+            StringProcedures.Strings_GetNextString(NextValue, strNe, "TAB", "SPACE", "", "", "", "")
             Ne(i) = CInt(strNe)
         Next
 

@@ -3,7 +3,7 @@ Imports prisanix.GeneralProcedures
 Imports prisanix.MathProcedures
 
 
-Module FileProcedures
+Public Module FileProcedures
     Public Function Files_GetTextOfFile(ByVal strPath As String, _
             ByRef strText As String) As Boolean
 

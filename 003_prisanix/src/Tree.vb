@@ -209,8 +209,8 @@ Public Class Tree
     Public Sub MutateSSM(ByVal u As Double)
         Dim Ancestor, Steps, n As Integer
         Dim Duration, ExpectedNumberOfRepeats As Double
-        GeneticIDs(NNodes) = 1000
-        For n = NNodes - 1 To 1 Step -1
+        GeneticIDs(NNodes - 1) = 1000
+        For n = NNodes - 2 To 0 Step -1
             Ancestor = Ancestors(n)
             Duration = Times(Ancestor) - Times(n)
             'Determine number of mutations along branch

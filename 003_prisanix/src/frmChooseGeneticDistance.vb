@@ -2,7 +2,7 @@ Imports prisanix.ArrayProcedures
 Imports prisanix.StringProcedures
 Public Class frmChooseGeneticDistance
     ''' <summary>
-    ''' Stays None when no button is checked. Otherwise it holds the value set by the last
+    ''' Stays NoneSelected when no button is checked. Otherwise it holds the value set by the last
     ''' CheckedChanged handler that fired.
     ''' </summary>
     Public GeneticDistanceSelected As PopulationGenetics.GeneticDistanceID
@@ -12,12 +12,12 @@ Public Class frmChooseGeneticDistance
     ''' </summary>
     Public blnOK As Boolean
     Private Sub frmChooseGeneticDistance_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        GeneticDistanceSelected = PopulationGenetics.GeneticDistanceID.None
+        GeneticDistanceSelected = PopulationGenetics.GeneticDistanceID.NoneSelected
 
     End Sub
 
     Private Sub radTheta_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles radTheta.CheckedChanged
-        GeneticDistanceSelected = PopulationGenetics.GeneticDistanceID.theta
+        GeneticDistanceSelected = PopulationGenetics.GeneticDistanceID.ThetaWC
     End Sub
 
     Private Sub radDs_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles radDs.CheckedChanged
