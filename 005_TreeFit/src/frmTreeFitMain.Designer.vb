@@ -188,7 +188,6 @@ Partial Class frmTreeFitMain
         Me.ResearchToolStripMenuItem.Name = "ResearchToolStripMenuItem"
         Me.ResearchToolStripMenuItem.Size = New System.Drawing.Size(64, 20)
         Me.ResearchToolStripMenuItem.Text = "Research"
-        Me.ResearchToolStripMenuItem.Visible = False
         '
         'BiasSimulationToolStripMenuItem
         '
@@ -226,7 +225,6 @@ Partial Class frmTreeFitMain
         Me.AscertainmentToolStripMenuItem.Name = "AscertainmentToolStripMenuItem"
         Me.AscertainmentToolStripMenuItem.Size = New System.Drawing.Size(88, 20)
         Me.AscertainmentToolStripMenuItem.Text = "Ascertainment"
-        Me.AscertainmentToolStripMenuItem.Visible = False
         '
         'SimulateBiasedSNPsToolStripMenuItem
         '
