@@ -34,7 +34,8 @@ Public Class frmGenotypeViewer
         If fileName = "" Then Exit Sub
         ' Repaints the area the dialog covered before the read blocks the UI thread.
         Me.Refresh()
-        mGenepop.ReadGENEPOPFile(fileName)
+        ' A file that cannot be read leaves every tab as it was.
+        If Not mGenepop.ReadGENEPOPFile(fileName) Then Exit Sub
         rtbInput.Text = mGenepop.GenotypesToString
         tabsGenotypeViewer.SelectedTab = tabInput
         rtbSampleSizes.Text = mGenepop.SampleSizesToString
