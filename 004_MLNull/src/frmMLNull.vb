@@ -63,6 +63,8 @@ Public Class frmMLNull
         Dim frmWhichLoci As New frmWhichLociHaveNull
         frmWhichLoci.Data = mData
         frmWhichLoci.ShowDialog()
+        ' Cancel or closing the window keeps the earlier designations.
+        If Not frmWhichLoci.blnOK Then Exit Sub
 
         Dim L As Int32
         For L = 0 To mData.NLoci - 1
