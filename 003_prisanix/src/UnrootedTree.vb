@@ -898,6 +898,7 @@ Continue_I2:
         S = S + vbTab + ";" + vbCrLf
         S = S + "UTREE * " + strDescription + " = " + strNexus + ";" + vbCrLf
         S = S + "ENDBLOCK;"
+        FileProcedures.Files_MakeTextFile(strFileName)
         FileProcedures.Files_WriteToFile(strFileName, S)
     End Sub
 

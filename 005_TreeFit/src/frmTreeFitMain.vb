@@ -574,6 +574,7 @@ Public Class frmTreeFitMain
                         ' curNI line, so it works as "continue" and writes no rows for that cell.
                         If NL = 1024 And NI > 8 Then GoTo SkipPOP
 
+                        IsoHist.MakeIsoHist_PerfectLadderTree(3, 2000, NL, New Integer() {NI, NI, NI}, EvolModel, mu, New Integer() {NIndsPerPop, NLociPerChrom})
                         Genotypes = New CGenotypesInSamples
                         Genotypes.SimulateCoalescentData_Isolation(IsoHist)
 
@@ -903,6 +904,7 @@ SkipPOP:
                     S12c = 0
                     S13a = 0
 
+                    isoHist.MakeIsoHist_PerfectLadderTree(8, 2000, NL_Str, New Integer() {NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim}, EvolModel, mu, New Integer() {NL1, NL2, NL3, NL4, NL5, NL6, NL7})
                     Genotypes = New CGenotypesInSamples
                     Genotypes.SimulateCoalescentData_Isolation(isoHist)
 

@@ -81,6 +81,8 @@ Public Class TreeFitTests
     Public Sub MakeTreeviewFile_WritesNexusWithTranslateAndTitle()
         Dim Tree As UnrootedTree = TreeOf(AdditiveD, "NJ")
         Dim Path As String = System.IO.Path.GetTempFileName()
+        ' A second write to the same name replaces the first, as Bias simulation's passes do.
+        Tree.MakeTreeViewFile(Path, "Ds (Nei 1978)_NJ")
         Tree.MakeTreeViewFile(Path, "Ds (Nei 1978)_NJ")
         Dim Written() As String = Lines(File.ReadAllText(Path))
         Assert.Equal({"#NEXUS", "BEGIN TREES;", "[!]", vbTab & "TRANSLATE", vbTab & "0" & vbTab & "A,"}, Written.Take(5))
