@@ -1,5 +1,6 @@
 ''' <summary>
-''' Loci and alleles shared by the genotype readers. mAlleleIDs is indexed (locus, allele index).
+''' Loci and alleles shared by the GENEPOP reader and the coalescent simulator. mAlleleIDs is
+''' indexed (locus, allele index).
 ''' </summary>
 Public Class CGenotypeData
     Protected mID As String

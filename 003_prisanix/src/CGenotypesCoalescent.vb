@@ -6,15 +6,11 @@
 ''' an index into AlleleIDs(locus, ·), and SampleSizes counts gene copies.
 ''' </summary>
 Public Class CGenotypesCoalescent
-    Private mNLoci As Integer
-    Private mLocusNames() As String
+    Inherits CGenotypeData
     Private mNPops As Integer
     Private mPopIDs() As String
     Private mNIndsPerPop() As Integer
     Private mMaxNIndsPerPop As Integer
-    Private mNAlleles() As Integer
-    Private mMaxNAlleles As Integer
-    Private mAlleleIDs(,) As String
     Private mGenotypes(,,,) As Integer
     Private mAlleleCounts(,,) As Integer
     Private mAlleleFrequencies(,,) As Double
@@ -34,14 +30,9 @@ Public Class CGenotypesCoalescent
     Private mNextNode As Integer
     Private mTime As Double
 
-    Public ReadOnly Property NLoci() As Integer
-        Get
-            Return mNLoci
-        End Get
-    End Property
     Public ReadOnly Property LocusNames() As String()
         Get
-            Return mLocusNames
+            Return mLocusIDs
         End Get
     End Property
     Public ReadOnly Property NPops() As Integer
@@ -62,21 +53,6 @@ Public Class CGenotypesCoalescent
     Public ReadOnly Property MaxNIndsPerPop() As Integer
         Get
             Return mMaxNIndsPerPop
-        End Get
-    End Property
-    Public ReadOnly Property NAlleles() As Integer()
-        Get
-            Return mNAlleles
-        End Get
-    End Property
-    Public ReadOnly Property MaxNAlleles() As Integer
-        Get
-            Return mMaxNAlleles
-        End Get
-    End Property
-    Public ReadOnly Property AlleleIDs() As String(,)
-        Get
-            Return mAlleleIDs
         End Get
     End Property
     Public ReadOnly Property Genotypes() As Integer(,,,)
@@ -152,9 +128,9 @@ Public Class CGenotypesCoalescent
             mFirstTip(k + 1) = mFirstTip(k) + 2 * mNIndsPerPop(k)
         Next
         mNTips = mFirstTip(mNPops)
-        ReDim mLocusNames(mNLoci - 1), mAlleleValues(mNLoci - 1)
+        ReDim mLocusIDs(mNLoci - 1), mAlleleValues(mNLoci - 1)
         For loc As Integer = 0 To mNLoci - 1
-            mLocusNames(loc) = "Locus" & CStr(loc + 1)
+            mLocusIDs(loc) = "Locus" & CStr(loc + 1)
         Next
         ReDim mGenotypes(mNPops - 1, mMaxNIndsPerPop - 1, mNLoci - 1, 1)
     End Sub
