@@ -89,7 +89,7 @@ Public Class CGenotypesCoalescent
         Next
         Dim CountGene() As Boolean = Nothing
         StartData(IsoHist.NSamples, IsoHist.SampleSizes, IsoHist.NLoci)
-        If IsoHist.MutationModel = "SNP_ASC" Then CountGene = AscertainedTips(IsoHist.AscertainmentPops)
+        If IsoHist.AscertainmentPops IsNot Nothing Then CountGene = AscertainedTips(IsoHist.AscertainmentPops)
         For loc As Integer = 0 To mNLoci - 1
             BuildGenealogy(NDemes, Ne, Nothing, IsoHist)
             Mutate(IsoHist.MutationModel, IsoHist.u, CountGene)
@@ -111,7 +111,7 @@ Public Class CGenotypesCoalescent
         StartData(MigHist.NSamples, MigHist.NGenesPerSample, MigHist.NLoci)
         For loc As Integer = 0 To mNLoci - 1
             BuildGenealogy(NDemes, Ne, MigHist.M, Nothing)
-            Mutate(MigHist.MutationModel, MigHist.u, AscertainedTips(Nothing))
+            Mutate(MigHist.MutationModel, MigHist.u, Nothing)
             StoreLocus(loc)
         Next
         FinishData()
@@ -136,14 +136,13 @@ Public Class CGenotypesCoalescent
     End Sub
 
     ''' <summary>
-    ''' True for the tips of the populations flagged in AscertainmentPops; all tips when it is
-    ''' Nothing.
+    ''' True for the tips of the populations flagged in AscertainmentPops.
     ''' </summary>
     Private Function AscertainedTips(ByVal AscertainmentPops() As Boolean) As Boolean()
         Dim CountGene(mNTips - 1) As Boolean
         For k As Integer = 0 To mNPops - 1
             For tip As Integer = mFirstTip(k) To mFirstTip(k + 1) - 1
-                CountGene(tip) = AscertainmentPops Is Nothing OrElse AscertainmentPops(k)
+                CountGene(tip) = AscertainmentPops(k)
             Next
         Next
         Return CountGene
@@ -281,7 +280,7 @@ Public Class CGenotypesCoalescent
 
     ''' <summary>
     ''' IAM and SSM mutate at rate u; K_IAM gives exactly CInt(u) alleles; SNP_ASC places one SNP
-    ''' that is polymorphic among the CountGene tips.
+    ''' that is polymorphic among the CountGene tips (all tips when CountGene is Nothing).
     ''' </summary>
     Private Sub Mutate(ByVal MutationModel As String, ByVal u As Double, ByVal CountGene() As Boolean)
         Select Case MutationModel
