@@ -29,6 +29,8 @@ Public Class CGenotypesCoalescent
     Private mNLineagesTotal As Integer
     Private mNextNode As Integer
     Private mTime As Double
+    ' The history's ancestral populations, each listed once.
+    Private mJoins As List(Of CIsolationHistory.AncestralPopulation)
 
     Public ReadOnly Property LocusNames() As String()
         Get
@@ -90,6 +92,13 @@ Public Class CGenotypesCoalescent
         Dim CountGene() As Boolean = Nothing
         StartData(IsoHist.NSamples, IsoHist.SampleSizes, IsoHist.NLoci)
         If IsoHist.AscertainmentPops IsNot Nothing Then CountGene = AscertainedTips(IsoHist.AscertainmentPops)
+        ' Making a history again adds its ancestral populations again; a repeat changes nothing,
+        ' so it is dropped here rather than visited at every split of every locus.
+        mJoins = New List(Of CIsolationHistory.AncestralPopulation)
+        Dim Listed As New HashSet(Of String)
+        For Each Ancestor As CIsolationHistory.AncestralPopulation In IsoHist.AncestralPopulations
+            If Listed.Add(Ancestor.TimePeriod & ":" & Ancestor.PopIndex & ":" & String.Join(",", Ancestor.DescendantPopulations)) Then mJoins.Add(Ancestor)
+        Next
         For loc As Integer = 0 To mNLoci - 1
             BuildGenealogy(NDemes, Ne, Nothing, IsoHist)
             Mutate(IsoHist.MutationModel, IsoHist.u, CountGene)
@@ -202,7 +211,7 @@ Public Class CGenotypesCoalescent
             If Rate > 0 Then Wait = ExponentialWait(Rate)
             If mTime + Wait >= NextSplit Then
                 mTime = NextSplit
-                JoinDescendants(IsoHist, Period)
+                JoinDescendants(Period)
                 Period += 1
                 Continue Do
             End If
@@ -228,10 +237,10 @@ Public Class CGenotypesCoalescent
 
     ''' <summary>
     ''' Moves the lineages of every descendant of the period's ancestral populations into the
-    ''' ancestor. A repeated entry finds its descendants empty and moves nothing.
+    ''' ancestor.
     ''' </summary>
-    Private Sub JoinDescendants(ByVal IsoHist As CIsolationHistory, ByVal Period As Integer)
-        For Each Ancestor As CIsolationHistory.AncestralPopulation In IsoHist.AncestralPopulations
+    Private Sub JoinDescendants(ByVal Period As Integer)
+        For Each Ancestor As CIsolationHistory.AncestralPopulation In mJoins
             If Ancestor.TimePeriod <> Period Then Continue For
             Dim a As Integer = Ancestor.PopIndex
             For Each d As Integer In Ancestor.DescendantPopulations
