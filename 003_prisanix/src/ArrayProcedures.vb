@@ -34,13 +34,14 @@ Public Module ArrayProcedures
     ''' Removes element index; the later elements move down one and the array is one shorter.
     ''' </summary>
     Public Sub RemoveStringFromArray(ByRef A() As String, ByVal index As Integer)
-        For i As Integer = index To A.Length - 2
-            A(i) = A(i + 1)
-        Next
-        ReDim Preserve A(A.Length - 2)
+        RemoveFromArray(A, index)
     End Sub
 
     Public Sub RemoveDoubleFromArray(ByRef A() As Double, ByVal index As Integer)
+        RemoveFromArray(A, index)
+    End Sub
+
+    Private Sub RemoveFromArray(Of T)(ByRef A() As T, ByVal index As Integer)
         For i As Integer = index To A.Length - 2
             A(i) = A(i + 1)
         Next
