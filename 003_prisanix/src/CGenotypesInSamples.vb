@@ -2833,10 +2833,12 @@ MakeBootstrap:
 
                     Next allele
 
-                    'stop the analysis if the chord length cannot be calculated
-                    If SumRootPi_Pi > 1 Then Err.Raise(9999)
+                    'stop the analysis if the chord length cannot be calculated; a sum above 1
+                    'by rounding alone (equal frequencies in both samples) counts as 1
+                    If SumRootPi_Pi > 1 + 0.000000000001 Then Err.Raise(9999)
+                    If SumRootPi_Pi > 1 Then SumRootPi_Pi = 1
 
-                    ' A sum above 1 would make the square root NaN, so it stops with error 9999
+                    ' A sum really above 1 would make the square root NaN, so it stops with error 9999
                     ' instead. A locus with no genes in either population gives NaN frequencies;
                     ' NaN > 1 is false, so that case stops at the NaN check below.
                     Li = Math.Sqrt(1 - SumRootPi_Pi)

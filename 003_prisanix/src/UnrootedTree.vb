@@ -441,20 +441,20 @@ Public Class UnrootedTree
                 N = N - 1
             Next
             ' The last two nodes are joined by one branch of length d_01, and the Newick string
-            ' writes that length on both sides of the pair.
+            ' writes half of that length on each side of the pair.
             e = D0(0, 1)
             BranchLengths(BranchNo) = e
             If IDs(0) < IDs(1) Then
                 strNexus = "(" + IDs(0)
-                strNexus = strNexus + ":" + CStr(e)
+                strNexus = strNexus + ":" + CStr(e / 2)
                 strNexus = strNexus + ", " + IDs(1)
-                strNexus = strNexus + ":" + CStr(e)
+                strNexus = strNexus + ":" + CStr(e / 2)
                 strNexus = strNexus + ")"
             Else
                 strNexus = "(" + IDs(1)
-                strNexus = strNexus + ":" + CStr(e)
+                strNexus = strNexus + ":" + CStr(e / 2)
                 strNexus = strNexus + ", " + IDs(0)
-                strNexus = strNexus + ":" + CStr(e)
+                strNexus = strNexus + ":" + CStr(e / 2)
                 strNexus = strNexus + ")"
             End If
             'Adding last internal branch to X matrix

@@ -703,6 +703,8 @@ SkipPOP:
 
         Dim Da As Double(,)
         Dim R As Double
+        Dim SumX, SumY, SumXX, SumYY, SumXY As Double
+        Dim NPairs As Integer
         Dim theta As Double(,)
         Dim IsoHist As New CIsolationHistory
 
@@ -778,8 +780,14 @@ SkipPOP:
         For r2 = 0 To 7
             For c2 = 0 To r2 - 1
                 FileProcedures.Files_WriteToFile(FileName, Da(r2, c2) & vbTab & theta(r2, c2) & vbCrLf)
+                NPairs = NPairs + 1
+                SumX = SumX + Da(r2, c2) : SumY = SumY + theta(r2, c2)
+                SumXX = SumXX + Da(r2, c2) ^ 2 : SumYY = SumYY + theta(r2, c2) ^ 2
+                SumXY = SumXY + Da(r2, c2) * theta(r2, c2)
             Next c2
         Next r2
+        ' Pearson's correlation coefficient of the pairs written above
+        R = (NPairs * SumXY - SumX * SumY) / Math.Sqrt((NPairs * SumXX - SumX ^ 2) * (NPairs * SumYY - SumY ^ 2))
 
         FileProcedures.Files_WriteToFile(FileName, "R = " & R & vbCrLf)
 

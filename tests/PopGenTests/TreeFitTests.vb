@@ -93,6 +93,51 @@ Public Class TreeFitTests
         Assert.Contains("0:1, 1:2", Written(10))
         Assert.Equal("ENDBLOCK;", Written(11))
         Assert.Equal(12, Written.Length)
+
+        ' Path lengths read from the Newick string are the tree's fitted distances.
+        Dim Paths(,) As Double = NewickPathLengths(Tree.NexusToString, IDs.Length)
+        For i = 0 To IDs.Length - 1
+            For j = 0 To i - 1
+                Assert.Equal(Tree.FittedDistances()(i, j), Paths(i, j), 10)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Path lengths between the numbered leaves of a Newick string: each leaf's own branch plus
+    ''' the branches of the groups that hold one leaf and not the other.
+    ''' </summary>
+    Private Shared Function NewickPathLengths(ByVal Newick As String, ByVal N As Integer) As Double(,)
+        Dim Open As New Stack(Of Integer), GroupLengths As New List(Of Double)
+        Dim Groups(N - 1)() As Integer, LeafLengths(N - 1) As Double, Paths(N - 1, N - 1) As Double
+        For Each Token As Match In Regex.Matches(Newick, "\(|\)(?::([^,)]+))?|(\d+):([^,)]+)")
+            If Token.Value = "(" Then
+                Open.Push(GroupLengths.Count)
+                GroupLengths.Add(0)
+            ElseIf Token.Value.StartsWith(")") Then
+                If Token.Groups(1).Success Then GroupLengths(Open.Peek()) = Double.Parse(Token.Groups(1).Value)
+                Open.Pop()
+            Else
+                Groups(CInt(Token.Groups(2).Value)) = Open.ToArray()
+                LeafLengths(CInt(Token.Groups(2).Value)) = Double.Parse(Token.Groups(3).Value)
+            End If
+        Next
+        For i = 0 To N - 1
+            For j = 0 To N - 1
+                Dim Between = Groups(i).Except(Groups(j)).Concat(Groups(j).Except(Groups(i)))
+                If i <> j Then Paths(i, j) = LeafLengths(i) + LeafLengths(j) + Between.Sum(Function(g) GroupLengths(g))
+            Next
+        Next
+        Return Paths
+    End Function
+
+    <Fact>
+    Public Sub CalculateGeneticDistances_DcOfEqualFrequenciesIsZero()
+        ' 0.2 / 0.4 / 0.3 / 0.1 in both samples: the sum of sqrt(pi * pj) is 1 plus one rounding step.
+        Dim Sample() As String = {"POP", "i1, 0101", "i2, 0202", "i3, 0202", "i4, 0303", "i5, 0304"}
+        Dim Data As New CGenotypesInSamples
+        Assert.True(Data.ReadGENEPOPFile(WriteTempFile({"Equal frequencies", "L1"}.Concat(Sample).Concat(Sample).ToArray())))
+        Assert.Equal(0.0, Data.GeneticDistance(PopulationGenetics.GeneticDistanceID.Dc)(1, 0))
     End Sub
 
     <Fact>
