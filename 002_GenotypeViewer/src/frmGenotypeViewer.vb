@@ -27,15 +27,16 @@ Public Class frmGenotypeViewer
 
     Private Sub MenuOpenGENEPOP_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuOpenGENEPOP.Click
         Dim fileName As String
-        mGenepop = New CGenotypesInSamples
+        Dim genepop As New CGenotypesInSamples
         Me.Refresh()
         fileName = FileProcedures.Files_GetFileNameToOpen("GENEPOP | *.*", "Select GENEPOP File to open.")
-        ' An empty name is treated as no selection, and every tab keeps its previous text.
+        ' An empty name is treated as no selection, and every tab keeps its previous text and data.
         If fileName = "" Then Exit Sub
         ' Repaints the area the dialog covered before the read blocks the UI thread.
         Me.Refresh()
-        ' A file that cannot be read leaves every tab as it was.
-        If Not mGenepop.ReadGENEPOPFile(fileName) Then Exit Sub
+        ' A file that cannot be read leaves every tab, and the data they show, as it was.
+        If Not genepop.ReadGENEPOPFile(fileName) Then Exit Sub
+        mGenepop = genepop
         rtbInput.Text = mGenepop.GenotypesToString
         tabsGenotypeViewer.SelectedTab = tabInput
         rtbSampleSizes.Text = mGenepop.SampleSizesToString

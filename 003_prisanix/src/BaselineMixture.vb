@@ -203,6 +203,7 @@ Public Class BaselineMixture
                 End If
             Catch
                 MsgBox("The nexus file reader is having trouble reading how many populations are in the file.")
+                Return False
             End Try
         End If
         strNLoci = Strings_FirstStringAfterString(strTemp, "nloci=", True, "SPACE", "TAB", "LINEFEED", "", "", "")
@@ -217,6 +218,7 @@ Public Class BaselineMixture
                 End If
             Catch
                 MsgBox("The nexus file reader is having trouble reading how many loci are in the file.")
+                Return False
             End Try
         End If
         ' Up to 256 alleles per locus fit before the arrays are trimmed.
@@ -953,6 +955,7 @@ NextPopulation:
                 'now get the other allele from population k
                 RandomValue = RandomDouble()
                 Cumulated = 0
+                j = -1
                 For a = 0 To NAllelesLoc(l) - 1
                     Cumulated = Cumulated + mmAlleleFrequencies(k, l, a)
                     If Cumulated >= RandomValue Then
@@ -961,6 +964,7 @@ NextPopulation:
                         Exit For
                     End If
                 Next a
+                If j = -1 Then Err.Raise(9999)
                 'see if this allele is already in the list of alleles at this locus
                 'if not add it
                 i = -1
@@ -1122,7 +1126,7 @@ NextPopulation:
         Return blnPopInRU
     End Function
 
-    Function RUsContainingPops() As Integer()
+    Function RUsContainingPops() As Integer(,)
         Dim NAlleles As Integer
         Dim PopRUs(NPops - 1, 99) As Integer    'hardcoded limitation
         Dim NPopsInRU(NPops - 1) As Integer
@@ -1135,11 +1139,12 @@ NextPopulation:
             NAlleles = 0
             For fi = 0 To NPopsPerReportingUnit(p) - 1
                 MixtureConstants = PopsInReportingUnits(p, fi)
-                PopRUs(MixtureConstants, NAlleles) = p
+                PopRUs(MixtureConstants, NPopsInRU(MixtureConstants)) = p
                 NPopsInRU(MixtureConstants) = NPopsInRU(MixtureConstants) + 1
                 NAlleles = NAlleles + 1
             Next fi
         Next p
+        Return PopRUs
     End Function
 
     Function OpenMixtureGENEPOP(Optional ByVal strPath As String = "") As Boolean
@@ -1791,6 +1796,7 @@ NextPopulation:
         Next Pop
 
         For m = 0 To NLociInHistory - 1
+            CoalescentTree = New Tree
             CoalescentTree.NewCoalescentTree(EvoHist)
             If EvoHist.MutationModel = 0 Then CoalescentTree.MutateIAM(EvoHist.u)
             If EvoHist.MutationModel = 1 Then CoalescentTree.MutateSSM(EvoHist.u)
@@ -1824,8 +1830,8 @@ NextPopulation:
 
         For TIP = 0 To NIndividuals - 1
             'copy two alleles from each tip into allele array
-            Pi = 2 * TIP - 1
-            Pj = 2 * TIP
+            Pi = 2 * TIP
+            Pj = 2 * TIP + 1
 
             a = AlleleNumber(locus, CStr(GeneticIDs(Pi)), True)
             b = AlleleNumber(locus, CStr(GeneticIDs(Pj)), True)
@@ -1837,7 +1843,7 @@ NextPopulation:
                 If StockI = 999 Then
                     'copy allele to mixture
                     h = h + 1
-                    k = CInt(Int(h / 2))
+                    k = CInt(Int((h - 1) / 2))
                     If blnFirstGenotype = True Then MixtureGenotypes(k, locus, 0) = a
                     If blnFirstGenotype = False Then MixtureGenotypes(k, locus, 1) = a
                     blnFirstGenotype = Not blnFirstGenotype
@@ -1847,15 +1853,15 @@ NextPopulation:
                 End If
             End If
 
-            If StockI <> -1 Then
-                If StockI = 999 Then
+            If StockJ <> -1 Then
+                If StockJ = 999 Then
                     h = h + 1
-                    k = CInt(Int(h / 2))
+                    k = CInt(Int((h - 1) / 2))
                     If blnFirstGenotype = True Then MixtureGenotypes(k, locus, 0) = b
                     If blnFirstGenotype = False Then MixtureGenotypes(k, locus, 1) = b
                     blnFirstGenotype = Not blnFirstGenotype
                 Else
-                    AlleleCounts(StockI, locus, b) += 1
+                    AlleleCounts(StockJ, locus, b) += 1
                 End If
             End If
         Next TIP

@@ -111,6 +111,7 @@ Public Class CGENEPOPGenotypes
 
         Catch ex As System.Exception
             MessageBox.Show("Unable to open the file.", "", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            Return False
         End Try
 
         Try
@@ -207,14 +208,20 @@ Public Class CGENEPOPGenotypes
         ' shown as a counting error.
         Dim intaPopLines(999) As Integer	'records the line numbers of where the populations start
         ReDim mNIndsPerPop(999)  'array for number of individuals per population
+        ' A file read into an object that held another starts its counts, maxima and cached text
+        ' afresh.
+        mNPops = 0
+        mMaxNIndsPerPop = 0
+        mMaxNAlleles = 0
+        mstrAlleleCountsToString = ""
+        mPopIDsPadded = Nothing
+        mIndIDsPadded = Nothing
 
         Try
             For intLineNumber = intFirstPopLine To intNLines - 1
                 ' Same test as above, so an individual whose ID starts with "pop" starts a new
                 ' population. Every other line counts as one individual of the latest population.
                 If UCase(Left(strarrData(intLineNumber), 3)) = "POP" Then
-                    ' Counting adds to the current mNPops, which is zero only on an object that
-                    ' has not been read before.
                     mNPops = mNPops + 1
                     intaPopLines(mNPops - 1) = intLineNumber
                 Else
@@ -351,7 +358,8 @@ Public Class CGENEPOPGenotypes
                         Else
                             intAllele1 = strAlleleA
                         End If
-                        If strAlleleB = "?" Then
+                        ' A "?" on either side makes the whole genotype missing.
+                        If strAlleleB = "?" Or strAlleleA = "?" Then
                             intAllele2 = 0
                             intAllele1 = 0
                         Else

@@ -785,6 +785,7 @@ Public Class CGenotypesInSamples
             .mNIndsPerPop = tCoalescent.NIndsPerPop
             .mSampleSizes = tCoalescent.SampleSizes
         End With
+        Return True
     End Function
 
     Public Function SimulateCoalescentData_Migration(ByVal MigHist As Dornelor_Coalescent.CMigrationHistory) As Boolean
@@ -810,6 +811,7 @@ Public Class CGenotypesInSamples
             .mNIndsPerPop = tCoalescent.NIndsPerPop
             .mSampleSizes = tCoalescent.SampleSizes
         End With
+        Return True
     End Function
 
 
@@ -846,6 +848,7 @@ Public Class CGenotypesInSamples
             .mNIndsPerPop = tCoalescent.NIndsPerPop
             .mSampleSizes = tCoalescent.SampleSizes
         End With
+        Return True
     End Function
 
 
@@ -909,7 +912,7 @@ Public Class CGenotypesInSamples
         For loc = 0 To mNLoci - 1
             multi = 0
             For pop = 0 To mNPops - 1
-                If mSampleSizes(pop, loc) > 0 Then
+                If mSampleSizes(pop, loc) > 1 Then
                     multi = multi + 1
                     Avg(loc) = Avg(loc) + HexpArray(pop, loc)
                 End If
@@ -1014,7 +1017,7 @@ Public Class CGenotypesInSamples
         Dim multi As Integer
         For pop = 0 To mNPops - 1
             For loc = 0 To mNLoci - 1
-                If mSampleSizes(pop, loc) > 0 Then
+                If mSampleSizes(pop, loc) > 1 Then
                     multi += 1
                     Htot += Me.Hexp(pop, loc)
                 End If
@@ -1270,7 +1273,7 @@ Public Class CGenotypesInSamples
         For pop = 0 To NPops - 1
             For ind = 0 To NIndsPerPop(pop) - 1
                 i += 1
-                tIndIDs(i - 1) = Me.mIndIDs(pop, ind)
+                tIndIDs(i - 1) = Me.IndIDs(pop, ind)
             Next
         Next
         Return tIndIDs
@@ -1519,8 +1522,8 @@ Public Class CGenotypesInSamples
 
     ''' <summary>
     ''' For each pair (pop1, pop2), accumulates the log probability of pop1's individuals' genotypes
-    ''' under pop2's allele counts, with 1/NAlleles added to each count. Loci where the individual
-    ''' lacks either copy are skipped.
+    ''' under pop2's allele counts, with 1/NAlleles added to each count, each individual's averaged
+    ''' over its loci. Loci where the individual lacks either copy are skipped.
     ''' </summary>
     Public Function PIndFromPops() As Double(,)
         Dim loc As Integer
@@ -1532,12 +1535,14 @@ Public Class CGenotypesInSamples
         Dim Np As Integer
         Dim Na As Integer
         Dim pOLDxyXX As Double
+        Dim logPInd As Double
 
 
         For pop1 = 0 To NPops - 1
             For ind1 = 0 To NIndsPerPop(pop1) - 1
                 For pop2 = 0 To NPops - 1
                     multi = 0
+                    logPInd = 0
                     For loc = 0 To NLoci - 1
                         allele1 = Genotypes(pop1, ind1, loc, 0)
                         allele2 = Genotypes(pop1, ind1, loc, 1)
@@ -1575,11 +1580,11 @@ Public Class CGenotypesInSamples
                         Debug.Assert(pOLDxyXX <= 1)
                         ' The log of a value in (0, 1] is never positive. The asserts above act
                         ' only in debug builds.
-                        P(pop1, pop2) = P(pop1, pop2) + Math.Log(pOLDxyXX)
+                        logPInd = logPInd + Math.Log(pOLDxyXX)
 
 
                     Next loc
-                    P(pop1, pop2) = P(pop1, pop2) / multi
+                    P(pop1, pop2) = P(pop1, pop2) + logPInd / multi
                 Next pop2
             Next ind1
         Next pop1
@@ -2410,7 +2415,7 @@ NextAllele:
             mNIndsPerPop(pop1) = CInt(NGenesToSample / 2)
         Next
 
-        ReDim mGenotypes(mNPops - 1, CInt(NGenesToSample / 2 - 1), mNLoci - 1, 1)
+        ReDim mGenotypes(mNPops - 1, CInt(NGenesToSample / 2) - 1, mNLoci - 1, 1)
 
         Dim subsampleind1, subsampleind2 As Integer
         For loc1 = 0 To NLoci - 1
@@ -2458,10 +2463,9 @@ NextAllele:
                 For ind = 0 To NIndsPerPop(pop) - 1
                     Dim allele0 As Integer = Genotypes(pop, ind, locus, 0)
                     Dim allele1 As Integer = Genotypes(pop, ind, locus, 1)
-                    ' Precondition: no genotype here holds -1, because each allele index is used
-                    ' directly as an array index.
-                    ThereIsData(allele0) = True
-                    ThereIsData(allele1) = True
+                    ' A missing gene (-1) marks no allele, and stays missing below.
+                    If allele0 <> -1 Then ThereIsData(allele0) = True
+                    If allele1 <> -1 Then ThereIsData(allele1) = True
                 Next
             Next
 
@@ -2491,8 +2495,8 @@ NextAllele:
             'apply the new indexes to the Genotype data
             For pop = 0 To NPops - 1
                 For ind = 0 To NIndsPerPop(pop) - 1
-                    Genotypes(pop, ind, locus, 0) = AlleleNewID(Genotypes(pop, ind, locus, 0))
-                    Genotypes(pop, ind, locus, 1) = AlleleNewID(Genotypes(pop, ind, locus, 1))
+                    If Genotypes(pop, ind, locus, 0) <> -1 Then Genotypes(pop, ind, locus, 0) = AlleleNewID(Genotypes(pop, ind, locus, 0))
+                    If Genotypes(pop, ind, locus, 1) <> -1 Then Genotypes(pop, ind, locus, 1) = AlleleNewID(Genotypes(pop, ind, locus, 1))
                 Next
             Next
 

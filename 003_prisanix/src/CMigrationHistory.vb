@@ -32,11 +32,11 @@ Public Class CMigrationHistory
         ReDim M(mmNPops - 1, mmNPops - 1)
 
         ' Needs at least two populations, because the divisor below is mmNPops - 1. With mmM = 0.2
-        ' and 5 populations, each pair gets 0.05 and the diagonal 0.95.
+        ' and 5 populations, each pair gets 0.05 and the diagonal 0.8.
         For i = 0 To mmNPops - 1
             For j = 0 To mmNPops - 1
                 If (j <> i) Then M(i, j) = mmM / (mmNPops - 1)
-                If (j = i) Then M(i, j) = 1 - mmM / (mmNPops - 1)
+                If (j = i) Then M(i, j) = 1 - mmM
             Next
         Next
 
@@ -116,7 +116,7 @@ Public Class CMigrationHistory
     End Function
 
     Public Function ColumnOfMatrix(ByVal i As Integer, ByVal NRows As Integer) As Integer
-        ColumnOfMatrix = i + 1 Mod NRows
+        ColumnOfMatrix = (i Mod NRows) + 1
     End Function
 
     ''' <summary>
@@ -201,6 +201,8 @@ Public Class CMigrationHistory
         If strPath = "" Then
             FileProcedures.Files_ReadArrayFromTextFileSelectedByUser("Evolutionary History (*.*)|*.*", strPath, strFileArray, bOK)
             If (bOK = False) Then GoTo ErrHandler
+        Else
+            FileProcedures.Files_ReadArrayFromFilePath(strPath, strFileArray)
         End If
 
         'Get Sample Name
@@ -208,6 +210,7 @@ Public Class CMigrationHistory
         str = ArrayProcedures.Arrays_StringFromArrayBeginningWith(strFileArray, str)
         VariableName = StringProcedures.Strings_StringAfterString(str, "=", False)
         strLocusName = VariableName
+        ID = VariableName
 
         str = "NUMBER OF SAMPLES="
         str = ArrayProcedures.Arrays_StringFromArrayBeginningWith(strFileArray, str)
@@ -250,7 +253,7 @@ Public Class CMigrationHistory
             str = Mid((str), 19, Len(str) - 18)
             u = (10 ^ (-CDbl(str)))
         Else
-            If Right((str), 4) = "10^-" Then Err.Raise(9999)
+            If InStr(str, "10^-") > 0 Then Err.Raise(9999)
             str = StringProcedures.Strings_StringAfterString(str, "MUTATION RATE=", False)
             u = CDbl(str)
         End If

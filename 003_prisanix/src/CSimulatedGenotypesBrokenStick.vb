@@ -77,6 +77,7 @@ Public Class CSimulatedGenotypesBrokenStick
 
         mNLoci = mmNLoci
         mNInds = mmNInds
+        mMaxNAlleles = 0
 
         Dim i, j, locus, rand_allele1, rand_allele2 As Integer
         Dim has_allele() As Boolean

@@ -131,6 +131,8 @@ Public Class EvoHist
         If strPath = "" Then
             Call Files_ReadArrayFromTextFileSelectedByUser("Evolutionary History (*.*)|*.*", strPath, strLines, blnCancel)
             If blnCancel = False Then GoTo Exit_ReadEvolutionaryHistoryFromFile
+        Else
+            Call Files_ReadArrayFromFilePath(strPath, strLines)
         End If
 
         '****read ID line
@@ -204,7 +206,7 @@ Public Class EvoHist
                 u = 10 ^ -CDbl(strLine)
             End If
         Else
-            If Right(strLine, 4) = "10^-" Then
+            If InStr(strLine, "10^-") > 0 Then
                 Err.Raise(9999)
             Else
                 strLine = Strings_StringAfterString(strLine, "MUTATION RATE=", False)
@@ -250,10 +252,11 @@ Public Class EvoHist
             i = i + 1
             strLine = strLines(i)
             If strLine = "END" Then Exit Do
-            ' The first token of each row is the collection key and the second is Ne; a repeated
-            ' key makes Collection.Add raise an error.
-            Call Strings_GetNextString(strLine, strlblPop, "TAB", "SPACE")
-            Call Strings_GetNextString(strLine, strTemp, "TAB", "SPACE")
+            ' The last token of each row is Ne and the text before it, spaces included, is the
+            ' collection key; a repeated key makes Collection.Add raise an error.
+            strTemp = Trim(Replace(strLine, vbTab, " "))
+            strlblPop = Trim(Left(strTemp, InStrRev(strTemp, " ")))
+            strTemp = Mid(strTemp, InStrRev(strTemp, " ") + 1)
             Call colNe.Add(CInt(strTemp), strlblPop, , )
         Loop
         '****Read Fragmentation history block
@@ -312,7 +315,7 @@ Public Class EvoHist
             strLine = Strings_StringWithoutJunk(strLine, "SPACE", "COMMA", "TAB")
 
             Select Case strLine
-                Case "MIGRATION"
+                Case "MIGRATION", "MIGRATION MATRIX"
                     i = i + 1
                     strLine = strLines(i)
                     'count number of cells
@@ -339,6 +342,8 @@ Public Class EvoHist
                         Next 'm
                         i = i + 1
                     Next 'k
+                    ' Back onto the last matrix row, so the next period's i + 1 reads its header.
+                    i = i - 1
                     colMatrixes.Add(migrations, , , )
 
                 Case "NO MIGRATION"

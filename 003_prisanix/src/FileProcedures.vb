@@ -12,6 +12,7 @@ Public Module FileProcedures
         If System.IO.File.Exists(strPath) = True Then
             Dim obj As New System.IO.StreamReader(strPath)
             strText = obj.ReadToEnd()
+            obj.Close()
             Return True
         Else
             MsgBox(strPath & " does not exist.")
@@ -142,11 +143,11 @@ Public Module FileProcedures
         objstream = New System.IO.StreamReader(strFileName)
 
         ' The first pass counts lines so the array can be sized before the second pass fills it.
-        ' The loop body runs at least once, so n is at least 1.
-        Do
+        ' An empty file gives n = 0 and an empty array.
+        Do Until objstream.Peek = -1
             objstream.ReadLine()
             n = n + 1
-        Loop Until objstream.Peek = -1
+        Loop
 
         objstream.Close()
 
@@ -154,12 +155,12 @@ Public Module FileProcedures
 
         objstream = New System.IO.StreamReader(strFileName)
 
-        Do
+        Do Until objstream.Peek = -1
             ' Keys.Enter and Keys.LineFeed are carriage return and line feed, so stray CR/LF are
             ' trimmed along with tabs and spaces.
             FileArray(I) = objstream.ReadLine().Trim(Chr(Keys.Tab), " "c, Chr(Keys.LineFeed), Chr(Keys.Enter))
             I = I + 1
-        Loop Until objstream.Peek = -1
+        Loop
 
         objstream.Close()
         objstream = Nothing
@@ -179,10 +180,11 @@ Public Module FileProcedures
 
         Dim objstream As New System.IO.StreamReader(strPath)
 
-        Do
+        ' An empty file gives n = 0 and an empty array.
+        Do Until objstream.Peek = -1
             objstream.ReadLine()
             n = n + 1
-        Loop Until objstream.Peek = -1
+        Loop
 
         objstream.Close()
 
@@ -190,11 +192,11 @@ Public Module FileProcedures
 
         objstream = New System.IO.StreamReader(strPath)
 
-        Do
+        Do Until objstream.Peek = -1
             ' Only tabs and spaces are trimmed here, unlike the dialog version above.
             FileArray(I) = objstream.ReadLine().Trim(Chr(Keys.Tab), " "c)
             I = I + 1
-        Loop Until objstream.Peek = -1
+        Loop
 
         objstream.Close()
         objstream = Nothing
@@ -229,6 +231,7 @@ Public Module FileProcedures
             Next
             I = I + 1
         Loop
+        parser.Close()
         Return outArray
 
 

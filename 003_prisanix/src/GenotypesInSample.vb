@@ -289,6 +289,7 @@ Public Class GenotypesInSample
         Dim GOfMates(1) As Integer
         Dim One, Two As Integer
 
+        Me.ClearData()
         ReDim Me.Genotypes(NEnd - 1, Nl - 1, 1)
 
 
@@ -374,8 +375,10 @@ Public Class GenotypesInSample
         ' Every locus is given Na alleles, including ones never drawn, so NAlleles here counts
         ' possible rather than observed alleles.
         ReDim Me.NAlleles(Nl - 1)
+        ReDim Me.LocusIDs(Nl - 1)
         For L = 0 To Nl - 1
             Me.NAlleles(L) = Na
+            Me.LocusIDs(L) = "Locus-" & CStr(L + 1)
         Next
 
 
@@ -425,6 +428,7 @@ Public Class GenotypesInSample
         Dim Genotype1 As Integer
         Dim Genotype2 As Integer
 
+        Me.ClearData()
         ReDim Me.Genotypes(mNEnd - 1, Nl - 1, 1)
 
 
@@ -548,8 +552,10 @@ Public Class GenotypesInSample
         Next
 
         ReDim Me.NAlleles(Nl - 1)
+        ReDim Me.LocusIDs(Nl - 1)
         For L = 0 To Nl - 1
             Me.NAlleles(L) = Na
+            Me.LocusIDs(L) = "Locus-" & CStr(L + 1)
         Next
 
 
@@ -592,6 +598,7 @@ Public Class GenotypesInSample
         Dim Genotype2 As Integer
         Dim IndOffspringInFamily As Integer
 
+        Me.ClearData()
         ReDim Me.Genotypes(mNEnd - 1, Nl - 1, 1)
 
 
@@ -716,8 +723,10 @@ Public Class GenotypesInSample
         Next
 
         ReDim Me.NAlleles(Nl - 1)
+        ReDim Me.LocusIDs(Nl - 1)
         For L = 0 To Nl - 1
             Me.NAlleles(L) = Na
+            Me.LocusIDs(L) = "Locus-" & CStr(L + 1)
         Next
 
 
@@ -1579,7 +1588,7 @@ Public Class GenotypesInSample
     End Function
 
     ''' <summary>
-    ''' Counts the distinct values at each locus into mNAlleles. Every stored value must lie in 0 to
+    ''' Sets mNAlleles at each locus to the largest value + 1. Every stored value must lie in 0 to
     ''' 999; a -1 missing code is outside the range of AllelesRecorded.
     ''' </summary>
     Public Sub CountAlleles()
@@ -1600,17 +1609,18 @@ Public Class GenotypesInSample
             For I = 0 To NInds - 1
                 a = Me.Genotypes(I, L, 0)
                 If AllelesRecorded(a) = False Then
-                    ' NAllelesArray is the same array object as mNAlleles, so the increment lands
-                    ' in mNAlleles. mNAlleles is allocated before this getter is read, so the
-                    ' getter does not call CountAlleles again.
+                    ' NAllelesArray is the same array object as mNAlleles, so the value lands in
+                    ' mNAlleles. mNAlleles is allocated before this getter is read, so the getter
+                    ' does not call CountAlleles again. NAlleles is the largest index + 1, so an
+                    ' index never drawn below the largest still has a count slot.
                     NAllelesArray = Me.NAlleles
-                    NAllelesArray(L) += 1
+                    NAllelesArray(L) = Math.Max(NAllelesArray(L), a + 1)
                     AllelesRecorded(a) = True
                 End If
                 a = Me.Genotypes(I, L, 1)
                 If AllelesRecorded(a) = False Then
                     NAllelesArray = Me.NAlleles
-                    NAllelesArray(L) += 1
+                    NAllelesArray(L) = Math.Max(NAllelesArray(L), a + 1)
                     AllelesRecorded(a) = True
                 End If
 
@@ -1775,7 +1785,7 @@ Public Class GenotypesInSample
 
     ''' <summary>
     ''' Counters go back to 0 so NInds and MaxNAlleles recompute on next read. AlleleIDs, padded
-    ''' locus IDs, genotype counts and LocusIDs are not reset here.
+    ''' locus IDs and genotype counts are cleared too; LocusIDs is not reset here.
     ''' </summary>
     Public Sub ClearData()
 
@@ -1800,6 +1810,9 @@ Public Class GenotypesInSample
         Genotypes = Nothing
         mNAlleles = Nothing
         mSampleSizes = Nothing
+        mAlleleIDs = Nothing
+        mGenotypeCounts = Nothing
+        mLocusIDsEqualLength = Nothing
 
 
     End Sub

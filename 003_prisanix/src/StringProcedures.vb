@@ -404,9 +404,9 @@ Public Module StringProcedures
 
         Dim indexStart, indexEnd As Integer
         indexStart = strToSearch.IndexOf(str1)
-        ' The end marker is searched from one past the start marker, so the same marker can close
+        ' The end marker is searched from the end of the start marker, so the same marker can close
         ' the range: "'ab'" with "'" for both gives "ab".
-        indexEnd = strToSearch.IndexOf(str2, indexStart + 1)
+        indexEnd = strToSearch.IndexOf(str2, Math.Min(indexStart + Len(str1), Len(strToSearch)))
 
         ' A missing start or end marker gives an empty string, the same result as markers with
         ' nothing between them.
@@ -419,7 +419,7 @@ Public Module StringProcedures
             ' Substring(2, 2) returns "ab".
             Strings_StringBetween = strToSearch.Substring(indexStart + Len(str1), indexEnd - indexStart - Len(str1))
         ElseIf blnIncludeBeginningString = False And blnIncludeEndString = True Then
-            Strings_StringBetween = strToSearch.Substring(indexStart + Len(str1), indexEnd - indexStart)
+            Strings_StringBetween = strToSearch.Substring(indexStart + Len(str1), indexEnd - indexStart - Len(str1) + Len(str2))
         ElseIf blnIncludeBeginningString = True And blnIncludeEndString = False Then
             Strings_StringBetween = strToSearch.Substring(indexStart, indexEnd - indexStart)
         ElseIf blnIncludeBeginningString = True And blnIncludeEndString = True Then

@@ -90,7 +90,7 @@ Public Class Tree
         NTips = Me.NTips()
         ReDim output(NTips - 1, NTips - 1)
         For i = 0 To NTips - 1
-            For j = 0 To NTips - 1
+            For j = i + 1 To NTips - 1
                 ' Tips sit at time 0, so the divergence is twice the MRCA's time. For example, an
                 ' ancestor at generation 150 gives 300.
                 output(i, j) = 2 * Times(MostRecentCommonAncestor(i, j))
@@ -156,10 +156,10 @@ Public Class Tree
         Dim LB, UB, n, i, j As Integer
         Dim r As Integer
         n = SampleSizes.Length
-        LB = 0 : UB = SampleSizes(0)
+        LB = 0 : UB = SampleSizes(0) - 1
         For i = 0 To n - 1
             If i > 0 Then
-                LB += SampleSizes(i)
+                LB += SampleSizes(i - 1)
                 UB += SampleSizes(i)
             End If
 
@@ -254,9 +254,9 @@ Public Class Tree
         Dim Ancestor, Counter, n As Integer
         Dim Time0, Time1, Duration, br As Double
         Dim MutationHasOccured As Boolean
-        GeneticIDs(NNodes) = 1
+        GeneticIDs(NNodes - 1) = 1
         Counter = 1
-        For n = NNodes - 1 To 1 Step -1
+        For n = NNodes - 2 To 0 Step -1
 
             Ancestor = Ancestors(n)
             Time0 = Times(Ancestor)
@@ -475,7 +475,7 @@ Proceed:
 
         NNewMutations = k - 1
 
-        For Node = 1 To NNodes - 1
+        For Node = 0 To NNodes - 2
             GeneticIDs(Node) = 0
             Time1 = Times(Node)
             Ancestor = Ancestors(Node)
@@ -486,7 +486,7 @@ Proceed:
             NodeLengthProb(Node) = br
         Next
         Dim TotalProb As Double
-        For Node = 1 To NNodes - 1
+        For Node = 0 To NNodes - 2
             NodeLengthProb(Node) = NodeLengthProb(Node) / LengthOfTree
             TotalProb += NodeLengthProb(Node)
         Next
@@ -495,7 +495,7 @@ Proceed:
         End If
 
         'Initialize all nodes to contain no mutations.
-        For Node = 1 To NNodes
+        For Node = 0 To NNodes - 1
             GeneticIDs(Node) = 0
         Next
 
@@ -504,7 +504,7 @@ Proceed:
             For Nloops = 1 To NNewMutations
                 r = RandomDouble()
                 Cumulative = 0 'Reset cumulative
-                For Node = NNodes - 1 To 1 Step -1
+                For Node = NNodes - 1 To 0 Step -1
                     Cumulative += NodeLengthProb(Node)
                     If Cumulative > r Then
                         'If Node has sampled gene copy on it, goto next repetition of DO-LOOP
@@ -525,8 +525,8 @@ NextMutation:
 Proceed:        'Break out of hierarchy of for-loops if this line is reached.
             Next Nloops
             'Copy alleles down to tips.
-            GeneticIDs(NNodes) = 1
-            For Node = NNodes - 1 To 1 Step -1
+            GeneticIDs(NNodes - 1) = 1
+            For Node = NNodes - 2 To 0 Step -1
                 If VisitedNodes(Node) = False Then
                     GeneticIDs(Node) = GeneticIDs(Ancestors(Node))
                 Else
@@ -658,7 +658,7 @@ Proceed:        'Break out of hierarchy of for-loops if this line is reached.
                 For c1 = 0 To js - 1
                     For c2 = 0 To js - 1
                         If c1 <> c2 Then
-                            MigrationRate = CDbl(Mns(c1, c2))
+                            MigrationRate = CDbl(Mns(c2, c1))
                             ' Each lineage in c1 adds relative size × MigrationRate × Nc × 2,
                             ' which is the 4 × 0.5 factor.
                             Pr0 = Pr0 + NSampleGenes(c1) * PrCoalInto(c1) _

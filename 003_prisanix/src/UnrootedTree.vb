@@ -87,6 +87,7 @@ Public Class UnrootedTree
         Dim I As Integer, J As Integer
         N = IDs.Length
         mNSamples = N
+        blnTreeMade = False
         ReDim mDObs(N - 1, N - 1)
         ReDim mSampleIDs(N - 1)
         For I = 0 To N - 1
@@ -106,6 +107,7 @@ Public Class UnrootedTree
         ReDim mSampleIDs(4)
         ReDim mDObs(4, 4)
         mNSamples = 5
+        blnTreeMade = False
         mSampleIDs(0) = "Bsu"
         mSampleIDs(1) = "Bst"
         mSampleIDs(2) = "Lvi"
@@ -188,10 +190,11 @@ Public Class UnrootedTree
 
     ''' <summary>
     ''' Neighbour joining on mDObs. If a value turns NaN or infinite, or no pair can be chosen, it
-    ''' shows a message box and returns False. blnTreeMade is set only on success, but the tree
-    ''' arrays are re-dimensioned before any failure.
+    ''' shows a message box and returns False. blnTreeMade is cleared first and set only on
+    ''' success, as the tree arrays are re-dimensioned before any failure.
     ''' </summary>
     Function MakeTreeNJ(Optional ByVal blnMakeNegativeBranchLengthsZero As Boolean = False) As Boolean
+        blnTreeMade = False
         Try
             Dim D0(,) As Double, D(,) As Double
             Dim U() As Double, d0_ij As Double
@@ -490,6 +493,7 @@ Public Class UnrootedTree
     ''' handling.
     ''' </summary>
     Sub MakeTreeUPGMA()
+        blnTreeMade = False
         Dim D(,) As Double
         Dim U() As Double
         Dim Dad As Double, Dbro As Double

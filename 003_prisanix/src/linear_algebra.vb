@@ -5,7 +5,7 @@ Public Module Linear_Algebra
         Dim n As Integer
         Dim i As Integer
         '=============================================================
-        n = UBound(a, 1)
+        n = UBound(a, 1) + 1
 
         ' The determinant is the swap sign d times the product of U's diagonal. Both a and index
         ' are changed for the caller, so they can be passed on to LUBKSB.
@@ -36,7 +36,7 @@ Public Module Linear_Algebra
         '===========================================================
         'sprawdzamy czy macierz jest kwadratowa
         If UBound(a, 1) <> UBound(a, 2) Then Err.Raise(9999)
-        n = UBound(a, 1)
+        n = UBound(a, 1) + 1
         TINY = 0.00000000000000000001
         ReDim vv(n - 1)
         ReDim index(n - 1)
@@ -123,8 +123,8 @@ Public Module Linear_Algebra
         Dim n As Integer
         Dim sum As Double
 
-        n = UBound(a, 1)
-        ii = 0
+        n = UBound(a, 1) + 1
+        ii = -1
 
         ' ***** Forward substitution *****
         For i = 0 To n - 1
@@ -132,7 +132,7 @@ Public Module Linear_Algebra
             sum = b(ll)
             ' index replays the row swaps on b as it goes.
             b(ll) = b(i)
-            If ii <> 0 Then
+            If ii <> -1 Then
                 For j = ii To i - 1
                     sum = sum - a(i, j) * b(j)
                 Next j
@@ -316,7 +316,7 @@ Public Module Linear_Algebra
             ' pivot.
             If MatrixC(etap, etap) = 0 Then      '' Find nonzero pivot :
                 ' Czy są zera na przekątnej głównej
-                For col1 = 0 To n - 1
+                For col1 = etap + 1 To n - 1
                     If MatrixC(col1, etap) <> 0 Then
                         pivot = col1
                         Exit For

@@ -21,7 +21,7 @@ Public Class CoalescentTests
         ' Making the history again repeats its ancestral populations, as Bias simulation does.
         IsoHist.MakeIsoHist_PerfectBifurcatingTree(4, 2000, 6, 10, "IAM", 0.0005, New Integer() {100, 400})
         Dim Data As New CGenotypesInSamples
-        Data.SimulateCoalescentData_Isolation(IsoHist)
+        Assert.True(Data.SimulateCoalescentData_Isolation(IsoHist))
 
         Assert.Equal(4, Data.NPops)
         Assert.Equal(6, Data.NLoci)

@@ -15,6 +15,14 @@ Public Class GenepopReadingTests
     End Sub
 
     <Fact>
+    Public Sub ReadGENEPOPFile_TakesAGenotypeWithAQuestionMarkOnEitherSideAsMissing()
+        Dim Data As New CGenotypesInSamples
+        Assert.True(Data.ReadGENEPOPFile(WriteTempFile("Title", "L1", "POP", "a1, ?/12", "a2, 12/?", "a3, 12/14")))
+        Assert.Equal(2, Data.SampleSizes(0, 0))
+        Assert.Equal(New Integer() {-1, -1}, {Data.Genotypes(0, 0, 0, 0), Data.Genotypes(0, 0, 0, 1)})
+    End Sub
+
+    <Fact>
     Public Sub ReadGENEPOPFile_RefusesFilesItCannotRead()
         Dim NoPopLine As String = WriteTempFile("Title", "L1", "a1, 0101")
         Dim Empty As String = WriteTempFile()
@@ -23,6 +31,10 @@ Public Class GenepopReadingTests
             Dim Data As New CGenotypesInSamples
             Assert.False(WithMessageBoxesAnswered(Function() Data.ReadGENEPOPFile(Path)), Path)
         Next
+        ' An empty file reads as no lines, which the reader then reports as empty.
+        Dim NoLines() As String
+        Assert.True(FileProcedures.Files_ReadArrayFromFilePath(Empty, NoLines))
+        Assert.Empty(NoLines)
     End Sub
 
 End Class

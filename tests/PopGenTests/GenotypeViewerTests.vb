@@ -40,4 +40,16 @@ Public Class GenotypeViewerTests
         Assert.Equal("Overall theta = 0.4685", Fst(3))
     End Sub
 
+    <Fact>
+    Public Sub OpenGenepopFile_HeterozygosityAveragesLeaveOutASingleGeneCopy()
+        ' b1 has one gene copy at L1, where Hexp * n / (n - 1) is undefined. The rest: a1 0.50 at
+        ' both loci, b1 0.67 at L2; so L1 averages 0.50, L2 0.5833 and all cells 0.5556.
+        Dim Data As New CGenotypesInSamples
+        Assert.True(Data.ReadGENEPOPFile(WriteTempFile("Test data", "L1, L2", "POP", "a1, 0102 0101", "a2, 0101 0102",
+                                                       "POP", "b1, 0100 0102", "b2, 0000 0102")))
+        Dim Hexp() As String = Lines(Data.HexpToString)
+        Assert.Equal("Avg" & vbTab & "0.5000" & vbTab & "0.5833", Hexp(3))
+        Assert.Equal("Avg across all populations and loci: 0.5556", Hexp(4))
+    End Sub
+
 End Class
