@@ -1708,7 +1708,8 @@ Public Class CGenotypesInSamples
 
                 'skip this allele if a population has no data at the locus
                 For pop = 0 To mNPops - 1
-                    If mSampleSizes(pop, loc) = 0 Then GoTo NextAllele
+                    ' Only complete genotypes weigh in below, as in ThetaWCPairwise.
+                    If NGenotypesPopLocus(pop, loc) = 0 Then GoTo NextAllele
                 Next
 
                 a = 0

@@ -43,13 +43,17 @@ Public Class frmMLNull
 
         ' A fresh object per file, so null designations from an earlier file never carry over.
         mData = New prisanix.GenotypesInSamples_WithNulls
+        ' Results from the earlier file no longer match, whether or not this one reads.
+        rtbGeneral.Text = ""
+        rtbNulls.Text = ""
         If mData.ReadGENEPOPFile(FName) Then
             rtbGenotypes.Text = mData.GenotypesToString
             tabsData.SelectedTab = tabGenotypes
         Else
             ' A failed read leaves mData as Nothing, so every command refuses to run instead of
-            ' working on partly loaded data.
+            ' working on partly loaded data, and no genotypes are shown.
             mData = Nothing
+            rtbGenotypes.Text = ""
         End If
     End Sub
 
@@ -64,7 +68,10 @@ Public Class frmMLNull
         frmWhichLoci.Data = mData
         frmWhichLoci.ShowDialog()
         ' Cancel or closing the window keeps the earlier designations.
-        If Not frmWhichLoci.blnOK Then Exit Sub
+        If Not frmWhichLoci.blnOK Then
+            frmWhichLoci.Dispose()
+            Exit Sub
+        End If
 
         Dim L As Int32
         For L = 0 To mData.NLoci - 1
@@ -76,6 +83,7 @@ Public Class frmMLNull
         ' The comparison loop above must run before this assignment, since afterwards both sides
         ' hold the same values and no change would ever be detected.
         mData.NullPresent = frmWhichLoci.NullPresent
+        frmWhichLoci.Dispose()
 
         If WereNullDesignationsChanged = True Then
             ' Results on the Nulls tab were computed with the old designations, so they are

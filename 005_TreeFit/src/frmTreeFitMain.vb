@@ -128,8 +128,9 @@ Public Class frmTreeFitMain
             ' until an Analysis handler rebuilds it.
             mGenepop = New CGenotypesInSamples
             ' A False return clears the Input tab without a message. Only an exception shows
-            ' "Unable to open".
+            ' "Unable to open". Either way no data is left open.
             If mGenepop.ReadGENEPOPFile(FileToOpen) = False Then
+                mGenepop = Nothing
                 rtbInput.Text = ""
                 Exit Sub
             End If
@@ -137,6 +138,7 @@ Public Class frmTreeFitMain
         Catch
             MessageBox.Show("Unable to open GENEPOP file.", _
                             "TreeFit", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            mGenepop = Nothing
             rtbInput.Text = ""
             Exit Sub
         End Try
@@ -186,8 +188,8 @@ Public Class frmTreeFitMain
         FileProcedures.ClearDesktopLog()
         FileProcedures.ClearDesktopLog2()
         FileProcedures.WriteToDesktopLog("ID" & vbTab & "EvoModel" & vbTab & "NPops" & vbTab & "Ne" & vbTab & _
-                                         "Times" & vbTab & "NLoci" & vbTab & "u" & vbTab & "GlobalTheta" & vbTab & _
-                                         "Hexp" & vbTab & "TreeType" & vbTab & "R2" & vbCrLf)
+                                         "MigrationRate" & vbTab & "NLoci" & vbTab & "u" & vbTab & "Distance" & vbTab & _
+                                         "TreeType" & vbTab & "R2" & vbTab & "SSObs" & vbTab & "SSFitted" & vbCrLf)
 
         For MigInd = 1 To 4
             TrueHistory = New CMigrationHistory
@@ -513,6 +515,8 @@ Public Class frmTreeFitMain
         IsoHist = New CIsolationHistory
 
         FileName = FileProcedures.Files_GetFileNameToSaveAs("Text File | *.txt", "Name of File to Create")
+        ' An empty name means the save dialog was cancelled.
+        If FileName = "" Then Exit Sub
 
         FileProcedures.Files_WriteToFile(FileName, "RunID" & vbTab & _
                           "Model" & vbTab & _
@@ -715,6 +719,8 @@ SkipPOP:
         FileProcedures.WriteToDesktopLog("NInds" + vbTab + "%Terminal_Da" + vbTab + "%Terminal_theta" + vbCrLf)
 
         FileName = FileProcedures.Files_GetFileNameToSaveAs("Text File | *.txt", "Name of File to Create")
+        ' An empty name means the save dialog was cancelled.
+        If FileName = "" Then Exit Sub
 
         Dim NIndsPerPop_Str, NLociPerChrom_Str As Integer
         Dim pops_str As String
@@ -831,6 +837,8 @@ SkipPOP:
         FileProcedures.WriteToDesktopLog("NInds" + vbTab + "%Terminal_Da" + vbTab + "%Terminal_theta" + vbCrLf)
 
         FileName = FileProcedures.Files_GetFileNameToSaveAs("Text File | *.txt", "Name of File to Create")
+        ' An empty name means the save dialog was cancelled.
+        If FileName = "" Then Exit Sub
         FileProcedures.Files_WriteToFile(FileName, "RunID" & vbTab & "Comment" & vbTab & _
                                                     "Model" & vbTab & _
                                                     "Mutation" & vbTab & _
@@ -1120,6 +1128,11 @@ skippopcalculation:
     ''' upper-triangle cells (row &lt; column) are read.
     ''' </summary>
     Private Sub WCTMISVsCLAToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles WCTMISVsCLAToolStripMenuItem.Click
+        If mGenepop Is Nothing Then
+            MessageBox.Show("You need to open some data first.", _
+                            "TreeFit", MessageBoxButtons.OK, MessageBoxIcon.Information)
+            Exit Sub
+        End If
 
         Dim theta As Double(,) = mGenepop.Ds()
         Dim DsWithinCLA As Double

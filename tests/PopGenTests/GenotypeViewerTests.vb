@@ -41,7 +41,7 @@ Public Class GenotypeViewerTests
     End Sub
 
     <Fact>
-    Public Sub OpenGenepopFile_HeterozygosityAveragesLeaveOutASingleGeneCopy()
+    Public Sub OpenGenepopFile_LeavesOutALocusWhereAPopulationHasOneGeneCopy()
         ' b1 has one gene copy at L1, where Hexp * n / (n - 1) is undefined. The rest: a1 0.50 at
         ' both loci, b1 0.67 at L2; so L1 averages 0.50, L2 0.5833 and all cells 0.5556.
         Dim Data As New CGenotypesInSamples
@@ -50,6 +50,10 @@ Public Class GenotypeViewerTests
         Dim Hexp() As String = Lines(Data.HexpToString)
         Assert.Equal("Avg" & vbTab & "0.5000" & vbTab & "0.5833", Hexp(3))
         Assert.Equal("Avg across all populations and loci: 0.5556", Hexp(4))
+        ' b1 has no complete genotype at L1, so theta rests on L2, where both samples give a = 0.
+        Dim Fst() As String = Lines(Data.ThetaWCPairwiseToString)
+        Assert.Equal("b1" & vbTab & "0.0000", Fst(2))
+        Assert.Equal("Overall theta = 0.0000", Fst(3))
     End Sub
 
 End Class
