@@ -30,7 +30,7 @@ Partial Class frmGeneticDistances
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip
         Me.FileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.OpenGENEPOPFileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
-        Me.AnalysisToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.GeneticDistancesToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.WeirAndCockerham1984ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.Nei1978ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.Nei1987DaToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
@@ -104,7 +104,7 @@ Partial Class frmGeneticDistances
         '
         'MenuStrip1
         '
-        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem, Me.EditToolStripMenuItem, Me.AnalysisToolStripMenuItem})
+        Me.MenuStrip1.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.FileToolStripMenuItem, Me.EditToolStripMenuItem, Me.GeneticDistancesToolStripMenuItem})
         Me.MenuStrip1.Location = New System.Drawing.Point(0, 0)
         Me.MenuStrip1.Name = "MenuStrip1"
         Me.MenuStrip1.Size = New System.Drawing.Size(792, 24)
@@ -124,12 +124,12 @@ Partial Class frmGeneticDistances
         Me.OpenGENEPOPFileToolStripMenuItem.Size = New System.Drawing.Size(177, 22)
         Me.OpenGENEPOPFileToolStripMenuItem.Text = "Open GENEPOP file"
         '
-        'AnalysisToolStripMenuItem
+        'GeneticDistancesToolStripMenuItem
         '
-        Me.AnalysisToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.WeirAndCockerham1984ToolStripMenuItem, Me.Nei1978ToolStripMenuItem, Me.Nei1987DaToolStripMenuItem})
-        Me.AnalysisToolStripMenuItem.Name = "AnalysisToolStripMenuItem"
-        Me.AnalysisToolStripMenuItem.Size = New System.Drawing.Size(104, 20)
-        Me.AnalysisToolStripMenuItem.Text = "Genetic Distances"
+        Me.GeneticDistancesToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.WeirAndCockerham1984ToolStripMenuItem, Me.Nei1978ToolStripMenuItem, Me.Nei1987DaToolStripMenuItem})
+        Me.GeneticDistancesToolStripMenuItem.Name = "GeneticDistancesToolStripMenuItem"
+        Me.GeneticDistancesToolStripMenuItem.Size = New System.Drawing.Size(104, 20)
+        Me.GeneticDistancesToolStripMenuItem.Text = "Genetic Distances"
         '
         'WeirAndCockerham1984ToolStripMenuItem
         '
@@ -188,7 +188,7 @@ Partial Class frmGeneticDistances
     Friend WithEvents rtbOutput As System.Windows.Forms.RichTextBox
     Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
     Friend WithEvents FileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents AnalysisToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents GeneticDistancesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents OpenGENEPOPFileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents WeirAndCockerham1984ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents Nei1978ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem

@@ -43,11 +43,8 @@ Public Class frmGeneticDistances
             Exit Sub
         End If
 
-        Dim mTheta(,) As Double
-
-        mTheta = mData.ThetaWCPairwise
         Me.rtbOutput.Text = "Theta (Weir and Cockerham 1984)" & vbCrLf & vbCrLf & _
-        mData.GeneticDistanceMatrixToString(mTheta, False)
+        mData.GeneticDistanceMatrixToString(mData.ThetaWCPairwise, False)
         tabsData.SelectedTab = tabOutput
 
     End Sub
@@ -57,11 +54,8 @@ Public Class frmGeneticDistances
             MessageBox.Show("You need to open some data first.", "Genotype Analysis", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
-        Dim mDistance(,) As Double
-
-        mDistance = mData.Ds
         Me.rtbOutput.Text = "Ds (Nei 1978)" & vbCrLf & vbCrLf & _
-        mData.GeneticDistanceMatrixToString(mDistance, False)
+        mData.GeneticDistanceMatrixToString(mData.Ds, False)
         tabsData.SelectedTab = tabOutput
     End Sub
 
@@ -70,10 +64,8 @@ Public Class frmGeneticDistances
             MessageBox.Show("You need to open some data first.", "Genotype Analysis", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Exit Sub
         End If
-        Dim mDistance(,) As Double
-        mDistance = mData.Da
         Me.rtbOutput.Text = "Da (Nei 1987)" & vbCrLf & vbCrLf & _
-        mData.GeneticDistanceMatrixToString(mDistance, False)
+        mData.GeneticDistanceMatrixToString(mData.Da, False)
         tabsData.SelectedTab = tabOutput
     End Sub
 
