@@ -577,30 +577,30 @@ Public Class CGenotypesInSamples
         'read a GENEPOP file of genotypes
         'ReadGENEPOPFile = false indicates an error
 
-        Dim tGENPOPgen As New CGENEPOPGenotypes
+        Dim tGENEPOP As New CGENEPOPGenotypes
         ' On False, nothing in this object has been changed.
-        If tGENPOPgen.ReadGENEPOPFile(strpath) = False Then
+        If tGENEPOP.ReadGENEPOPFile(strpath) = False Then
             Return False
         Else
             ' The arrays are taken by reference from the reader.
             With Me
-                .mID = tGENPOPgen.ID
-                .mFileName = tGENPOPgen.FileName
-                .mNLoci = tGENPOPgen.NLoci
-                .mLocusIDs = tGENPOPgen.LocusIDs
-                .mNPops = tGENPOPgen.NPops
-                .mPopIDs = tGENPOPgen.PopIDs
-                .mNAlleles = tGENPOPgen.NAlleles
-                .mGenotypes = tGENPOPgen.Genotypes
-                .mAlleleCounts = tGENPOPgen.AlleleCounts
-                .mstrGenotypesToString = tGENPOPgen.GenotypesToString
-                .mAlleleFrequencies = tGENPOPgen.AlleleFrequencies
-                .mAlleleIDs = tGENPOPgen.AlleleIDs
-                .mMaxNAlleles = tGENPOPgen.MaxNAlleles
-                .mIndIDs = tGENPOPgen.IndIDs
-                .mMaxNIndsPerPop = tGENPOPgen.MaxNIndsPerPop
-                .mNIndsPerPop = tGENPOPgen.NIndsPerPop
-                .mSampleSizes = tGENPOPgen.SampleSizes
+                .mID = tGENEPOP.ID
+                .mFileName = tGENEPOP.FileName
+                .mNLoci = tGENEPOP.NLoci
+                .mLocusIDs = tGENEPOP.LocusIDs
+                .mNPops = tGENEPOP.NPops
+                .mPopIDs = tGENEPOP.PopIDs
+                .mNAlleles = tGENEPOP.NAlleles
+                .mGenotypes = tGENEPOP.Genotypes
+                .mAlleleCounts = tGENEPOP.AlleleCounts
+                .mstrGenotypesToString = tGENEPOP.GenotypesToString
+                .mAlleleFrequencies = tGENEPOP.AlleleFrequencies
+                .mAlleleIDs = tGENEPOP.AlleleIDs
+                .mMaxNAlleles = tGENEPOP.MaxNAlleles
+                .mIndIDs = tGENEPOP.IndIDs
+                .mMaxNIndsPerPop = tGENEPOP.MaxNIndsPerPop
+                .mNIndsPerPop = tGENEPOP.NIndsPerPop
+                .mSampleSizes = tGENEPOP.SampleSizes
             End With
 
 
