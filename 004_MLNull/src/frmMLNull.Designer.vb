@@ -18,8 +18,8 @@ Partial Class frmMLNull
     'It can be modified using the Windows Form Designer.  
     'Do not modify it using the code editor.
     Friend WithEvents MainMenu1 As System.Windows.Forms.MainMenu
-    Friend WithEvents MenuItem5 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem8 As System.Windows.Forms.MenuItem
+    Friend WithEvents menuFile As System.Windows.Forms.MenuItem
+    Friend WithEvents menuEdit As System.Windows.Forms.MenuItem
     Friend WithEvents tabsData As System.Windows.Forms.TabControl
     Friend WithEvents tabGenotypes As System.Windows.Forms.TabPage
     Friend WithEvents rtbGenotypes As System.Windows.Forms.RichTextBox
@@ -27,32 +27,32 @@ Partial Class frmMLNull
     Friend WithEvents menuOpen As System.Windows.Forms.MenuItem
     Friend WithEvents menuClose As System.Windows.Forms.MenuItem
     Friend WithEvents rtbNulls As System.Windows.Forms.RichTextBox
-    Friend WithEvents MenuItem9 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem17 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem18 As System.Windows.Forms.MenuItem
-    Friend WithEvents MenuItem14 As System.Windows.Forms.MenuItem
+    Friend WithEvents menuNulls As System.Windows.Forms.MenuItem
+    Friend WithEvents menuSampleSizes As System.Windows.Forms.MenuItem
+    Friend WithEvents menuAlleleList As System.Windows.Forms.MenuItem
+    Friend WithEvents menuObservedAlleleFreqs As System.Windows.Forms.MenuItem
     Friend WithEvents menuSpecifyLociWithNulls As System.Windows.Forms.MenuItem
     Friend WithEvents menuHWTest As System.Windows.Forms.MenuItem
     Friend WithEvents tabNulls As System.Windows.Forms.TabPage
     Friend WithEvents rtbGeneral As System.Windows.Forms.RichTextBox
     Friend WithEvents tabGeneral As System.Windows.Forms.TabPage
-    Friend WithEvents MenuItem10 As System.Windows.Forms.MenuItem
+    Friend WithEvents menuEstimateNullFrequency As System.Windows.Forms.MenuItem
     Friend WithEvents menuGeneral As System.Windows.Forms.MenuItem
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
         Me.MainMenu1 = New System.Windows.Forms.MainMenu
-        Me.MenuItem5 = New System.Windows.Forms.MenuItem
+        Me.menuFile = New System.Windows.Forms.MenuItem
         Me.menuOpen = New System.Windows.Forms.MenuItem
         Me.menuClose = New System.Windows.Forms.MenuItem
-        Me.MenuItem8 = New System.Windows.Forms.MenuItem
+        Me.menuEdit = New System.Windows.Forms.MenuItem
         Me.menuCopy = New System.Windows.Forms.MenuItem
         Me.menuGeneral = New System.Windows.Forms.MenuItem
-        Me.MenuItem17 = New System.Windows.Forms.MenuItem
-        Me.MenuItem18 = New System.Windows.Forms.MenuItem
-        Me.MenuItem14 = New System.Windows.Forms.MenuItem
-        Me.MenuItem9 = New System.Windows.Forms.MenuItem
+        Me.menuSampleSizes = New System.Windows.Forms.MenuItem
+        Me.menuAlleleList = New System.Windows.Forms.MenuItem
+        Me.menuObservedAlleleFreqs = New System.Windows.Forms.MenuItem
+        Me.menuNulls = New System.Windows.Forms.MenuItem
         Me.menuHWTest = New System.Windows.Forms.MenuItem
         Me.menuSpecifyLociWithNulls = New System.Windows.Forms.MenuItem
-        Me.MenuItem10 = New System.Windows.Forms.MenuItem
+        Me.menuEstimateNullFrequency = New System.Windows.Forms.MenuItem
         Me.tabsData = New System.Windows.Forms.TabControl
         Me.tabGenotypes = New System.Windows.Forms.TabPage
         Me.rtbGenotypes = New System.Windows.Forms.RichTextBox
@@ -68,13 +68,13 @@ Partial Class frmMLNull
         '
         'MainMenu1
         '
-        Me.MainMenu1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem5, Me.MenuItem8, Me.menuGeneral, Me.MenuItem9})
+        Me.MainMenu1.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuFile, Me.menuEdit, Me.menuGeneral, Me.menuNulls})
         '
-        'MenuItem5
+        'menuFile
         '
-        Me.MenuItem5.Index = 0
-        Me.MenuItem5.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuOpen, Me.menuClose})
-        Me.MenuItem5.Text = "File"
+        Me.menuFile.Index = 0
+        Me.menuFile.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuOpen, Me.menuClose})
+        Me.menuFile.Text = "File"
         '
         'menuOpen
         '
@@ -86,11 +86,11 @@ Partial Class frmMLNull
         Me.menuClose.Index = 1
         Me.menuClose.Text = "Close"
         '
-        'MenuItem8
+        'menuEdit
         '
-        Me.MenuItem8.Index = 1
-        Me.MenuItem8.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuCopy})
-        Me.MenuItem8.Text = "Edit"
+        Me.menuEdit.Index = 1
+        Me.menuEdit.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuCopy})
+        Me.menuEdit.Text = "Edit"
         '
         'menuCopy
         '
@@ -100,29 +100,29 @@ Partial Class frmMLNull
         'menuGeneral
         '
         Me.menuGeneral.Index = 2
-        Me.menuGeneral.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.MenuItem17, Me.MenuItem18, Me.MenuItem14})
+        Me.menuGeneral.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuSampleSizes, Me.menuAlleleList, Me.menuObservedAlleleFreqs})
         Me.menuGeneral.Text = "Summary"
         '
-        'MenuItem17
+        'menuSampleSizes
         '
-        Me.MenuItem17.Index = 0
-        Me.MenuItem17.Text = "Sample sizes"
+        Me.menuSampleSizes.Index = 0
+        Me.menuSampleSizes.Text = "Sample sizes"
         '
-        'MenuItem18
+        'menuAlleleList
         '
-        Me.MenuItem18.Index = 1
-        Me.MenuItem18.Text = "List of alleles at each locus"
+        Me.menuAlleleList.Index = 1
+        Me.menuAlleleList.Text = "List of alleles at each locus"
         '
-        'MenuItem14
+        'menuObservedAlleleFreqs
         '
-        Me.MenuItem14.Index = 2
-        Me.MenuItem14.Text = "Allele Frequencies OBSERVED"
+        Me.menuObservedAlleleFreqs.Index = 2
+        Me.menuObservedAlleleFreqs.Text = "Allele Frequencies OBSERVED"
         '
-        'MenuItem9
+        'menuNulls
         '
-        Me.MenuItem9.Index = 3
-        Me.MenuItem9.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuHWTest, Me.menuSpecifyLociWithNulls, Me.MenuItem10})
-        Me.MenuItem9.Text = "Nulls"
+        Me.menuNulls.Index = 3
+        Me.menuNulls.MenuItems.AddRange(New System.Windows.Forms.MenuItem() {Me.menuHWTest, Me.menuSpecifyLociWithNulls, Me.menuEstimateNullFrequency})
+        Me.menuNulls.Text = "Nulls"
         '
         'menuHWTest
         '
@@ -134,10 +134,10 @@ Partial Class frmMLNull
         Me.menuSpecifyLociWithNulls.Index = 1
         Me.menuSpecifyLociWithNulls.Text = "Specify which loci have null alleles"
         '
-        'MenuItem10
+        'menuEstimateNullFrequency
         '
-        Me.MenuItem10.Index = 2
-        Me.MenuItem10.Text = "Estimate allele frequecies with NULL allele PRESENT"
+        Me.menuEstimateNullFrequency.Index = 2
+        Me.menuEstimateNullFrequency.Text = "Estimate allele frequecies with NULL allele PRESENT"
         '
         'tabsData
         '

@@ -113,7 +113,7 @@ Public Class frmMLNull
         tabsData.SelectedTab = tabNulls
     End Sub
 
-    Private Sub menuSampleSizes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem17.Click
+    Private Sub menuSampleSizes_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuSampleSizes.Click
         If mData Is Nothing Then
             MessageBox.Show("You need to open some data first.", "", System.Windows.Forms.MessageBoxButtons.OK)
             Exit Sub
@@ -123,7 +123,7 @@ Public Class frmMLNull
         tabsData.SelectedTab = tabGeneral
     End Sub
 
-    Private Sub menuObservedAlleleFreqs_Click_1(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem14.Click
+    Private Sub menuObservedAlleleFreqs_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuObservedAlleleFreqs.Click
         If mData Is Nothing Then
             MessageBox.Show("You need to open some data first.", "", System.Windows.Forms.MessageBoxButtons.OK)
             Exit Sub
@@ -137,7 +137,7 @@ Public Class frmMLNull
         tabsData.SelectedTab = tabGeneral
     End Sub
 
-    Private Sub MenuEstimateNullFrequency_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem10.Click
+    Private Sub MenuEstimateNullFrequency_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuEstimateNullFrequency.Click
         If mData Is Nothing Then
             MessageBox.Show("You need to open some data first.", "", System.Windows.Forms.MessageBoxButtons.OK)
             Exit Sub
@@ -164,7 +164,7 @@ Public Class frmMLNull
         tabsData.SelectedTab = tabNulls
     End Sub
 
-    Private Sub menuAlleleList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MenuItem18.Click
+    Private Sub menuAlleleList_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles menuAlleleList.Click
         If mData Is Nothing Then
             MessageBox.Show("You need to open some data first.", "", System.Windows.Forms.MessageBoxButtons.OK)
             Exit Sub
