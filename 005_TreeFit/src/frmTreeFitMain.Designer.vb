@@ -31,14 +31,14 @@ Partial Class frmTreeFitMain
         Me.rtbOutput = New System.Windows.Forms.RichTextBox
         Me.MenuStrip1 = New System.Windows.Forms.MenuStrip
         Me.FileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
-        Me.OpenGENEPOPFileCalculateFSTToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.OpenGENEPOPFileToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.CloseDataToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.EditToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.CopyToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.AnalysisToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.MakeATreeviewFileOfTheTreeToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.ViewBranchLengthsInTreeToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
-        Me.CalculateR2ToolStripMenuItem2 = New System.Windows.Forms.ToolStripMenuItem
+        Me.CalculateR2ToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.EstimateBootstrapSupportForTheTreeToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.ResearchToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.BiasSimulationToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
@@ -48,7 +48,7 @@ Partial Class frmTreeFitMain
         Me.WCTMISVsCLAToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.AscertainmentToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.SimulateBiasedSNPsToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
-        Me.CalculateGeneticDistancesToolStripMenuItem1 = New System.Windows.Forms.ToolStripMenuItem
+        Me.CalculateGeneticDistancesToolStripMenuItem = New System.Windows.Forms.ToolStripMenuItem
         Me.tabsTreeFit.SuspendLayout()
         Me.tabInput.SuspendLayout()
         Me.tabOutput.SuspendLayout()
@@ -121,16 +121,16 @@ Partial Class frmTreeFitMain
         '
         'FileToolStripMenuItem
         '
-        Me.FileToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenGENEPOPFileCalculateFSTToolStripMenuItem, Me.CloseDataToolStripMenuItem})
+        Me.FileToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.OpenGENEPOPFileToolStripMenuItem, Me.CloseDataToolStripMenuItem})
         Me.FileToolStripMenuItem.Name = "FileToolStripMenuItem"
         Me.FileToolStripMenuItem.Size = New System.Drawing.Size(35, 20)
         Me.FileToolStripMenuItem.Text = "File"
         '
-        'OpenGENEPOPFileCalculateFSTToolStripMenuItem
+        'OpenGENEPOPFileToolStripMenuItem
         '
-        Me.OpenGENEPOPFileCalculateFSTToolStripMenuItem.Name = "OpenGENEPOPFileCalculateFSTToolStripMenuItem"
-        Me.OpenGENEPOPFileCalculateFSTToolStripMenuItem.Size = New System.Drawing.Size(177, 22)
-        Me.OpenGENEPOPFileCalculateFSTToolStripMenuItem.Text = "Open GENEPOP file"
+        Me.OpenGENEPOPFileToolStripMenuItem.Name = "OpenGENEPOPFileToolStripMenuItem"
+        Me.OpenGENEPOPFileToolStripMenuItem.Size = New System.Drawing.Size(177, 22)
+        Me.OpenGENEPOPFileToolStripMenuItem.Text = "Open GENEPOP file"
         '
         'CloseDataToolStripMenuItem
         '
@@ -153,7 +153,7 @@ Partial Class frmTreeFitMain
         '
         'AnalysisToolStripMenuItem
         '
-        Me.AnalysisToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.CalculateGeneticDistancesToolStripMenuItem1, Me.MakeATreeviewFileOfTheTreeToolStripMenuItem, Me.ViewBranchLengthsInTreeToolStripMenuItem, Me.CalculateR2ToolStripMenuItem2, Me.EstimateBootstrapSupportForTheTreeToolStripMenuItem})
+        Me.AnalysisToolStripMenuItem.DropDownItems.AddRange(New System.Windows.Forms.ToolStripItem() {Me.CalculateGeneticDistancesToolStripMenuItem, Me.MakeATreeviewFileOfTheTreeToolStripMenuItem, Me.ViewBranchLengthsInTreeToolStripMenuItem, Me.CalculateR2ToolStripMenuItem, Me.EstimateBootstrapSupportForTheTreeToolStripMenuItem})
         Me.AnalysisToolStripMenuItem.Name = "AnalysisToolStripMenuItem"
         Me.AnalysisToolStripMenuItem.Size = New System.Drawing.Size(58, 20)
         Me.AnalysisToolStripMenuItem.Text = "Analysis"
@@ -170,11 +170,11 @@ Partial Class frmTreeFitMain
         Me.ViewBranchLengthsInTreeToolStripMenuItem.Size = New System.Drawing.Size(283, 22)
         Me.ViewBranchLengthsInTreeToolStripMenuItem.Text = "View branch lengths in tree"
         '
-        'CalculateR2ToolStripMenuItem2
+        'CalculateR2ToolStripMenuItem
         '
-        Me.CalculateR2ToolStripMenuItem2.Name = "CalculateR2ToolStripMenuItem2"
-        Me.CalculateR2ToolStripMenuItem2.Size = New System.Drawing.Size(275, 22)
-        Me.CalculateR2ToolStripMenuItem2.Text = "Calculate R2 for tree"
+        Me.CalculateR2ToolStripMenuItem.Name = "CalculateR2ToolStripMenuItem"
+        Me.CalculateR2ToolStripMenuItem.Size = New System.Drawing.Size(275, 22)
+        Me.CalculateR2ToolStripMenuItem.Text = "Calculate R2 for tree"
         '
         'EstimateBootstrapSupportForTheTreeToolStripMenuItem
         '
@@ -232,11 +232,11 @@ Partial Class frmTreeFitMain
         Me.SimulateBiasedSNPsToolStripMenuItem.Size = New System.Drawing.Size(186, 22)
         Me.SimulateBiasedSNPsToolStripMenuItem.Text = "Simulate biased SNPs"
         '
-        'CalculateGeneticDistancesToolStripMenuItem1
+        'CalculateGeneticDistancesToolStripMenuItem
         '
-        Me.CalculateGeneticDistancesToolStripMenuItem1.Name = "CalculateGeneticDistancesToolStripMenuItem1"
-        Me.CalculateGeneticDistancesToolStripMenuItem1.Size = New System.Drawing.Size(283, 22)
-        Me.CalculateGeneticDistancesToolStripMenuItem1.Text = "Calculate genetic distances"
+        Me.CalculateGeneticDistancesToolStripMenuItem.Name = "CalculateGeneticDistancesToolStripMenuItem"
+        Me.CalculateGeneticDistancesToolStripMenuItem.Size = New System.Drawing.Size(283, 22)
+        Me.CalculateGeneticDistancesToolStripMenuItem.Text = "Calculate genetic distances"
         '
         'frmTreeFitMain
         '
@@ -264,7 +264,7 @@ Partial Class frmTreeFitMain
     Friend WithEvents rtbOutput As System.Windows.Forms.RichTextBox
     Friend WithEvents MenuStrip1 As System.Windows.Forms.MenuStrip
     Friend WithEvents FileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents OpenGENEPOPFileCalculateFSTToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents OpenGENEPOPFileToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents CloseDataToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents EditToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents CopyToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
@@ -279,8 +279,8 @@ Partial Class frmTreeFitMain
     Friend WithEvents AscertainmentToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents SimulateBiasedSNPsToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ViewBranchLengthsInTreeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents CalculateR2ToolStripMenuItem2 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CalculateR2ToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents EstimateBootstrapSupportForTheTreeToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
-    Friend WithEvents CalculateGeneticDistancesToolStripMenuItem1 As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents CalculateGeneticDistancesToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
 
 End Class

@@ -55,7 +55,7 @@ Public Class frmTreeFitMain
     ''' after a file name is chosen.
     ''' </summary>
     Private Sub Menu_UPGMA_TreeViewFile_Click(ByVal sender As Object, ByVal e As System.EventArgs)
-        Dim fileneme, filterString As String
+        Dim FileName, filterString As String
 
 
         Me.Update()
@@ -66,16 +66,16 @@ Public Class frmTreeFitMain
         End If
 
         filterString = "Tree view file | .tre"
-        fileneme = FileProcedures.Files_GetFileNameToSaveAs(filterString, "Name of File to Create")
+        FileName = FileProcedures.Files_GetFileNameToSaveAs(filterString, "Name of File to Create")
 
         ' An empty name means the save dialog was cancelled.
-        If fileneme = "" Then
+        If FileName = "" Then
             Exit Sub
         End If
         Me.Update()
 
         mTree.MakeTreeUPGMA()
-        mTree.MakeTreeViewFile(fileneme, "")
+        mTree.MakeTreeViewFile(FileName, "")
 
         MessageBox.Show("Done.", "TreeFit", MessageBoxButtons.OK, MessageBoxIcon.None)
     End Sub
@@ -99,7 +99,7 @@ Public Class frmTreeFitMain
         Beep()
     End Sub
 
-    Private Sub menu_OpenGENEPOPFileCalculateFSTToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OpenGENEPOPFileCalculateFSTToolStripMenuItem.Click
+    Private Sub menu_OpenGENEPOPFileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OpenGENEPOPFileToolStripMenuItem.Click
         Dim FileToOpen As String
         Dim FileToOpenName As String
 
@@ -1446,7 +1446,7 @@ skippopcalculation:
     ''' Builds a tree from a user-chosen distance and algorithm and lists observed versus fitted
     ''' distances.
     ''' </summary>
-    Private Sub CalculateR2ToolStripMenuItem2_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalculateR2ToolStripMenuItem2.Click
+    Private Sub CalculateR2ToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalculateR2ToolStripMenuItem.Click
         Dim GDist As Double(,)
         Dim TreeAlgorithm As String
 
@@ -1520,7 +1520,7 @@ skippopcalculation:
     ''' <summary>
     ''' Shows the chosen genetic distance matrix for the loaded data. No tree is built.
     ''' </summary>
-    Private Sub CalculateGeneticDistancesToolStripMenuItem1_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalculateGeneticDistancesToolStripMenuItem1.Click
+    Private Sub CalculateGeneticDistancesToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CalculateGeneticDistancesToolStripMenuItem.Click
 
         Dim GDist As Double(,)
 
