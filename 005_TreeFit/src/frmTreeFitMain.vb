@@ -210,9 +210,8 @@ Public Class frmTreeFitMain
             FileProcedures.WriteToDesktopLog2("Global FST = " & vbTab & GlobalTheta & vbCrLf)
 
             FileProcedures.WriteToDesktopLog2("DS" & vbCrLf)
-            ' The hard-coded 0 To 7 matches NPops = 8. Only the lower triangle is printed, so the
-            ' diagonal is skipped.
-            For pop1 = 0 To 7
+            ' Only the lower triangle is printed, so the diagonal is skipped.
+            For pop1 = 0 To NPops - 1
                 For pop2 = 0 To pop1 - 1
                     FileProcedures.WriteToDesktopLog2(DsTrue(pop1, pop2) & vbTab)
                 Next pop2
@@ -220,7 +219,7 @@ Public Class frmTreeFitMain
             Next pop1
 
             FileProcedures.WriteToDesktopLog2("FST" & vbCrLf)
-            For pop1 = 0 To 7
+            For pop1 = 0 To NPops - 1
                 For pop2 = 0 To pop1 - 1
                     FileProcedures.WriteToDesktopLog2(ThetaTrue(pop1, pop2) & vbTab)
                 Next pop2
@@ -240,7 +239,7 @@ Public Class frmTreeFitMain
             Beep()
             Beep()
 
-            For Rep = 1 To 1000
+            For Rep = 1 To NReps
                 For NLociInd = 1 To 3
                     ' Choose is 1-based, so NLociInd = 1, 2, 3 gives 6, 12 and 24 loci.
                     NLoci = Choose(NLociInd, 6, 12, 24)
@@ -489,13 +488,13 @@ Public Class frmTreeFitMain
         Dim EvolModel As String = "SSM"
 
         Dim NL, NI As Integer
-        Dim NInds_Str As String
+        Dim Times_Str As String
         Dim DateTimeStr As String
         Dim dd As Double(,)
-        Dim curNL, curNI, ComparisonInd, NIndsPerPop, NLociPerChrom As Integer
+        Dim curNL, curNI, ComparisonInd, SplitTime1, SplitTime2 As Integer
         Dim mu As Double
 
-        Dim S12a, S12b, S12c As Integer
+        Dim DaBest, DcBest, DsBest As Integer
 
         Dim nReps As Integer
         Dim Da, Dc, Ds As Double(,)
@@ -504,7 +503,7 @@ Public Class frmTreeFitMain
         Dim DaValue As Double
         Dim DcValue As Double
         Dim DsValue As Double
-        Dim TreeID As Integer
+        Dim ThetaBest As Integer
         Dim FileName As String
 
 
@@ -539,29 +538,29 @@ Public Class frmTreeFitMain
                 Select Case ComparisonInd
 
                     Case 1
-                        NIndsPerPop = 25
-                        NLociPerChrom = 100
+                        SplitTime1 = 25
+                        SplitTime2 = 100
                     Case 2
-                        NIndsPerPop = 100
-                        NLociPerChrom = 400
+                        SplitTime1 = 100
+                        SplitTime2 = 400
                     Case 3
-                        NIndsPerPop = 400
-                        NLociPerChrom = 1600
+                        SplitTime1 = 400
+                        SplitTime2 = 1600
                 End Select
 
-                NInds_Str = NIndsPerPop & "-" & NLociPerChrom
+                Times_Str = SplitTime1 & "-" & SplitTime2
 
                 ' The reference ratio used below is dd(0,2)/dd(0,1), which is 100/25, 400/100 and
                 ' 1600/400, so it is 4 in all three comparisons. Only dd(0,1) and dd(0,2) are read
                 ' later.
                 dd = New Double(2, 2) {}
 
-                dd(0, 1) = NIndsPerPop
-                dd(1, 0) = NIndsPerPop
-                dd(0, 2) = NLociPerChrom
-                dd(0, 2) = NLociPerChrom
-                dd(1, 2) = NLociPerChrom
-                dd(2, 1) = NLociPerChrom
+                dd(0, 1) = SplitTime1
+                dd(1, 0) = SplitTime1
+                dd(0, 2) = SplitTime2
+                dd(0, 2) = SplitTime2
+                dd(1, 2) = SplitTime2
+                dd(2, 1) = SplitTime2
 
                 For curNL = 1 To 8
                     ' NL runs 2, 4, 8, ..., 128, and the last step uses 1024 instead of 256. NI
@@ -578,7 +577,7 @@ Public Class frmTreeFitMain
                         ' curNI line, so it works as "continue" and writes no rows for that cell.
                         If NL = 1024 And NI > 8 Then GoTo SkipPOP
 
-                        IsoHist.MakeIsoHist_PerfectLadderTree(3, 2000, NL, New Integer() {NI, NI, NI}, EvolModel, mu, New Integer() {NIndsPerPop, NLociPerChrom})
+                        IsoHist.MakeIsoHist_PerfectLadderTree(3, 2000, NL, New Integer() {NI, NI, NI}, EvolModel, mu, New Integer() {SplitTime1, SplitTime2})
                         Genotypes = New CGenotypesInSamples
                         Genotypes.SimulateCoalescentData_Isolation(IsoHist)
 
@@ -618,30 +617,30 @@ Public Class frmTreeFitMain
                         ' The tests are strict, so a tie for the lowest value marks no distance as
                         ' best, and at most one of the four flags is 1 per cell.
                         If (DaValue < DcValue) And (DaValue < DsValue) And (DaValue < ThetaValue) Then
-                            S12a = 1
+                            DaBest = 1
                         Else
-                            S12a = 0
+                            DaBest = 0
                         End If
                         If (DcValue < DaValue) And (DcValue < DsValue) And (DcValue < ThetaValue) Then
-                            S12b = 1
+                            DcBest = 1
                         Else
-                            S12b = 0
+                            DcBest = 0
                         End If
                         If (DsValue < DaValue) And (DsValue < DcValue) And (DsValue < ThetaValue) Then
-                            S12c = 1
+                            DsBest = 1
                         Else
-                            S12c = 0
+                            DsBest = 0
                         End If
                         If (ThetaValue < DaValue) And (ThetaValue < DcValue) And (ThetaValue < DsValue) Then
-                            TreeID = 1
+                            ThetaBest = 1
                         Else
-                            TreeID = 0
+                            ThetaBest = 0
                         End If
 
 
                         ' Da
                         FileProcedures.Files_WriteToFile(FileName, DateTimeStr & vbTab & _
-                                                            NInds_Str & vbTab & _
+                                                            Times_Str & vbTab & _
                                                             EvolModel & vbTab & _
                                                             NL & vbTab & _
                                                             NI & vbTab & _
@@ -649,12 +648,12 @@ Public Class frmTreeFitMain
                                                             Format(Da(2, 1), "0.000000") & vbTab & _
                                                             Format(Da(2, 0), "0.000000") & vbTab & _
                                                             Format(DaValue, "0.000000") & vbTab & _
-                                                            S12a & _
+                                                            DaBest & _
                                                             vbCrLf)
 
                         ' Dc
                         FileProcedures.Files_WriteToFile(FileName, DateTimeStr & vbTab & _
-                                                            NInds_Str & vbTab & _
+                                                            Times_Str & vbTab & _
                                                             EvolModel & vbTab & _
                                                             NL & vbTab & _
                                                             NI & vbTab & _
@@ -662,12 +661,12 @@ Public Class frmTreeFitMain
                                                             Format(Dc(2, 1), "0.000000") & vbTab & _
                                                             Format(Dc(2, 0), "0.000000") & vbTab & _
                                                             Format(DcValue, "0.000000") & vbTab & _
-                                                            S12b & _
+                                                            DcBest & _
                                                             vbCrLf)
 
                         ' Ds
                         FileProcedures.Files_WriteToFile(FileName, DateTimeStr & vbTab & _
-                                                            NInds_Str & vbTab & _
+                                                            Times_Str & vbTab & _
                                                             EvolModel & vbTab & _
                                                             NL & vbTab & _
                                                             NI & vbTab & _
@@ -675,12 +674,12 @@ Public Class frmTreeFitMain
                                                             Format(Ds(2, 1), "0.000000") & vbTab & _
                                                             Format(Ds(2, 0), "0.000000") & vbTab & _
                                                             Format(DsValue, "0.000000") & vbTab & _
-                                                            S12c & _
+                                                            DsBest & _
                                                             vbCrLf)
 
                         ' theta
                         FileProcedures.Files_WriteToFile(FileName, DateTimeStr & vbTab & _
-                        NInds_Str & vbTab & _
+                        Times_Str & vbTab & _
                         EvolModel & vbTab & _
                         NL & vbTab & _
                         NI & vbTab & _
@@ -688,7 +687,7 @@ Public Class frmTreeFitMain
                         Format(theta(2, 1), "0.000000") & vbTab & _
                         Format(theta(2, 0), "0.000000") & vbTab & _
                         Format(ThetaValue, "0.000000") & vbTab & _
-                        TreeID & _
+                        ThetaBest & _
                         vbCrLf)
 ' A GoTo to here skips all four rows for the current cell.
 SkipPOP:
@@ -722,48 +721,48 @@ SkipPOP:
         ' An empty name means the save dialog was cancelled.
         If FileName = "" Then Exit Sub
 
-        Dim NIndsPerPop_Str, NLociPerChrom_Str As Integer
-        Dim pops_str As String
+        Dim SplitTime1, SplitTime2 As Integer
+        Dim Times_Str As String
 
-        NIndsPerPop_Str = 25
-        NLociPerChrom_Str = 100
-        Dim NLociPerChromLongerProcess As Integer = 400
+        SplitTime1 = 25
+        SplitTime2 = 100
+        Dim SplitTime3 As Integer = 400
         Dim r1, c1, r2, c2 As Integer
 
-        pops_str = NIndsPerPop_Str & "-" & NLociPerChrom_Str & "-" & NLociPerChromLongerProcess
+        Times_Str = SplitTime1 & "-" & SplitTime2 & "-" & SplitTime3
 
         ' Reference matrix that follows the bifurcating history's times. Sister pairs (0,1),
         ' (2,3), (4,5) and (6,7) get 25. Pairs within each half get 100, and pairs across the
         ' halves get 400.
         theta = New Double(7, 7) {}
-        theta(0, 1) = NIndsPerPop_Str
-        theta(0, 2) = NLociPerChrom_Str
-        theta(0, 3) = NLociPerChrom_Str
-        theta(0, 4) = NLociPerChromLongerProcess
-        theta(0, 5) = NLociPerChromLongerProcess
-        theta(0, 6) = NLociPerChromLongerProcess
-        theta(0, 7) = NLociPerChromLongerProcess
-        theta(1, 2) = NLociPerChrom_Str
-        theta(1, 3) = NLociPerChrom_Str
-        theta(1, 4) = NLociPerChromLongerProcess
-        theta(1, 5) = NLociPerChromLongerProcess
-        theta(1, 6) = NLociPerChromLongerProcess
-        theta(1, 7) = NLociPerChromLongerProcess
-        theta(2, 3) = NIndsPerPop_Str
-        theta(2, 4) = NLociPerChromLongerProcess
-        theta(2, 5) = NLociPerChromLongerProcess
-        theta(2, 6) = NLociPerChromLongerProcess
-        theta(2, 7) = NLociPerChromLongerProcess
-        theta(3, 4) = NLociPerChromLongerProcess
-        theta(3, 5) = NLociPerChromLongerProcess
-        theta(3, 6) = NLociPerChromLongerProcess
-        theta(3, 7) = NLociPerChromLongerProcess
-        theta(4, 5) = NIndsPerPop_Str
-        theta(4, 6) = NLociPerChrom_Str
-        theta(4, 7) = NLociPerChrom_Str
-        theta(5, 6) = NLociPerChrom_Str
-        theta(5, 7) = NLociPerChrom_Str
-        theta(6, 7) = NIndsPerPop_Str
+        theta(0, 1) = SplitTime1
+        theta(0, 2) = SplitTime2
+        theta(0, 3) = SplitTime2
+        theta(0, 4) = SplitTime3
+        theta(0, 5) = SplitTime3
+        theta(0, 6) = SplitTime3
+        theta(0, 7) = SplitTime3
+        theta(1, 2) = SplitTime2
+        theta(1, 3) = SplitTime2
+        theta(1, 4) = SplitTime3
+        theta(1, 5) = SplitTime3
+        theta(1, 6) = SplitTime3
+        theta(1, 7) = SplitTime3
+        theta(2, 3) = SplitTime1
+        theta(2, 4) = SplitTime3
+        theta(2, 5) = SplitTime3
+        theta(2, 6) = SplitTime3
+        theta(2, 7) = SplitTime3
+        theta(3, 4) = SplitTime3
+        theta(3, 5) = SplitTime3
+        theta(3, 6) = SplitTime3
+        theta(3, 7) = SplitTime3
+        theta(4, 5) = SplitTime1
+        theta(4, 6) = SplitTime2
+        theta(4, 7) = SplitTime2
+        theta(5, 6) = SplitTime2
+        theta(5, 7) = SplitTime2
+        theta(6, 7) = SplitTime1
         ' Copies the upper triangle to the lower one, because the output loop below reads
         ' theta(r2, c2) with c2 < r2.
         For r1 = 0 To 7
@@ -776,7 +775,7 @@ SkipPOP:
         Dim NInds As Integer = 4
         ' The same three time values go into the history and into the reference matrix above, so
         ' the two line up.
-        IsoHist.MakeIsoHist_PerfectBifurcatingTree(8, 2000, NLoci, 2 * NInds, "IAM", 0.0005, New Integer() {NIndsPerPop_Str, NLociPerChrom_Str, NLociPerChromLongerProcess})
+        IsoHist.MakeIsoHist_PerfectBifurcatingTree(8, 2000, NLoci, 2 * NInds, "IAM", 0.0005, New Integer() {SplitTime1, SplitTime2, SplitTime3})
 
         Dim Genotypes As New CGenotypesInSamples
         Genotypes.SimulateCoalescentData_Isolation(IsoHist)
@@ -810,7 +809,7 @@ SkipPOP:
         Dim EvolModel As String = "SSM"
 
         Dim dd As Double(,)
-        Dim S12a, S12b, S12c, S13a As Integer
+        Dim DaBest, DcBest, DsBest, ThetaBest As Integer
         Dim nReps As Integer
         Dim Da, Dc, Ds, theta As Double(,)
         Dim DaValue As Double
@@ -820,7 +819,7 @@ SkipPOP:
         Dim mu As Double
         Dim isoHist As CIsolationHistory
         Dim FileName As String
-        Dim NInds As Integer
+        Dim TimeStep As Integer
         Dim comparison As String
         Dim currentDateTime As String
 
@@ -848,45 +847,45 @@ SkipPOP:
                                                     "Best" & _
                                                     vbCrLf)
 
-        NInds = 200
-        comparison = "a=" & NInds
-        Dim NL1 As Integer = NInds, NL2 As Integer = 2 * NInds
-        Dim NL3 As Integer = 3 * NInds, NL4 As Integer = 4 * NInds
-        Dim NL5 As Integer = 5 * NInds, NL6 As Integer = 6 * NInds
-        Dim NL7 As Integer = 7 * NInds
-        ' Ladder-shaped reference matrix. Population 0 is 7*NInds = 1400 from every other
+        TimeStep = 200
+        comparison = "a=" & TimeStep
+        Dim Time1 As Integer = TimeStep, Time2 As Integer = 2 * TimeStep
+        Dim Time3 As Integer = 3 * TimeStep, Time4 As Integer = 4 * TimeStep
+        Dim Time5 As Integer = 5 * TimeStep, Time6 As Integer = 6 * TimeStep
+        Dim Time7 As Integer = 7 * TimeStep
+        ' Ladder-shaped reference matrix. Population 0 is 7*TimeStep = 1400 from every other
         ' population, population 1 is 1200 from 2..7, and so on down to (6,7) = 200. Only the
         ' upper triangle is filled here.
         dd = New Double(7, 7) {}
 
-        dd(0, 1) = NL7
-        dd(0, 2) = NL7
-        dd(0, 3) = NL7
-        dd(0, 4) = NL7
-        dd(0, 5) = NL7
-        dd(0, 6) = NL7
-        dd(0, 7) = NL7
-        dd(1, 2) = NL6
-        dd(1, 3) = NL6
-        dd(1, 4) = NL6
-        dd(1, 5) = NL6
-        dd(1, 6) = NL6
-        dd(1, 7) = NL6
-        dd(2, 3) = NL5
-        dd(2, 4) = NL5
-        dd(2, 5) = NL5
-        dd(2, 6) = NL5
-        dd(2, 7) = NL5
-        dd(3, 4) = NL4
-        dd(3, 5) = NL4
-        dd(3, 6) = NL4
-        dd(3, 7) = NL4
-        dd(4, 5) = NL3
-        dd(4, 6) = NL3
-        dd(4, 7) = NL3
-        dd(5, 6) = NL2
-        dd(5, 7) = NL2
-        dd(6, 7) = NL1
+        dd(0, 1) = Time7
+        dd(0, 2) = Time7
+        dd(0, 3) = Time7
+        dd(0, 4) = Time7
+        dd(0, 5) = Time7
+        dd(0, 6) = Time7
+        dd(0, 7) = Time7
+        dd(1, 2) = Time6
+        dd(1, 3) = Time6
+        dd(1, 4) = Time6
+        dd(1, 5) = Time6
+        dd(1, 6) = Time6
+        dd(1, 7) = Time6
+        dd(2, 3) = Time5
+        dd(2, 4) = Time5
+        dd(2, 5) = Time5
+        dd(2, 6) = Time5
+        dd(2, 7) = Time5
+        dd(3, 4) = Time4
+        dd(3, 5) = Time4
+        dd(3, 6) = Time4
+        dd(3, 7) = Time4
+        dd(4, 5) = Time3
+        dd(4, 6) = Time3
+        dd(4, 7) = Time3
+        dd(5, 6) = Time2
+        dd(5, 7) = Time2
+        dd(6, 7) = Time1
         ' Mirrors the upper triangle into the lower one, so dd(a,b) = dd(b,a) for any order of the
         ' random picks.
         For r2 = 0 To 7
@@ -900,7 +899,7 @@ SkipPOP:
         Next
         currentDateTime = Now()
 
-        Dim i, NIndsSim, toNl, NL_Str As Integer
+        Dim i, NIndsSim, toNl, NL As Integer
         Dim firstItem, secondItem, thirdItem As Integer
         Dim Genotypes As CGenotypesInSamples
         Dim DaTree, DcTree, DsTree, ThetaTree As UnrootedTree
@@ -912,15 +911,15 @@ SkipPOP:
 
                 For toNl = 2 To 7
 
-                    NL_Str = CInt(Math.Pow(2, toNl))
+                    NL = CInt(Math.Pow(2, toNl))
                     ' The flags are only ever set to 1 below, with no Else, so they must be
                     ' cleared for each cell.
-                    S12a = 0
-                    S12b = 0
-                    S12c = 0
-                    S13a = 0
+                    DaBest = 0
+                    DcBest = 0
+                    DsBest = 0
+                    ThetaBest = 0
 
-                    isoHist.MakeIsoHist_PerfectLadderTree(8, 2000, NL_Str, New Integer() {NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim}, EvolModel, mu, New Integer() {NL1, NL2, NL3, NL4, NL5, NL6, NL7})
+                    isoHist.MakeIsoHist_PerfectLadderTree(8, 2000, NL, New Integer() {NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim, NIndsSim}, EvolModel, mu, New Integer() {Time1, Time2, Time3, Time4, Time5, Time6, Time7})
                     Genotypes = New CGenotypesInSamples
                     Genotypes.SimulateCoalescentData_Isolation(isoHist)
 
@@ -1001,50 +1000,50 @@ SkipPOP:
                     ' And evaluates every test. A NaN in Da or Dc, which are not screened above,
                     ' makes all of its tests False.
                     If (DaValue < DcValue) And (DaValue < DsValue) And (DaValue < ThetaValue) Then
-                        S12a = 1
+                        DaBest = 1
                     End If
                     If (DcValue < DaValue) And (DcValue < DsValue) And (DcValue < ThetaValue) Then
-                        S12b = 1
+                        DcBest = 1
                     End If
                     If (DsValue < DaValue) And (DsValue < DcValue) And (DsValue < ThetaValue) Then
-                        S12c = 1
+                        DsBest = 1
                     End If
                     If (ThetaValue < DaValue) And (ThetaValue < DcValue) And (ThetaValue < DsValue) Then
-                        S13a = 1
+                        ThetaBest = 1
                     End If
 
                     ' Da
                     FileProcedures.Files_WriteToFile(FileName, currentDateTime & vbTab & "Random3" & vbTab & comparison & vbTab & EvolModel & vbTab & _
-                                                                NL_Str & vbTab & _
+                                                                NL & vbTab & _
                                                                 NIndsSim & vbTab & _
                                                                 "Da" & vbTab & _
                                                                 Format(DaValue, "0.000000") & vbTab & _
-                                                                S12a & vbCrLf)
+                                                                DaBest & vbCrLf)
 
                     ' Dc
                     FileProcedures.Files_WriteToFile(FileName, currentDateTime & vbTab & "Random3" & vbTab & comparison & vbTab & EvolModel & vbTab & _
-                                                        NL_Str & vbTab & _
+                                                        NL & vbTab & _
                                                         NIndsSim & vbTab & _
                                                         "Dc" & vbTab & _
                                                         Format(DcValue, "0.000000") & vbTab & _
-                                                        S12b & vbCrLf)
+                                                        DcBest & vbCrLf)
 
 
                     ' Ds
                     FileProcedures.Files_WriteToFile(FileName, currentDateTime & vbTab & "Random3" & vbTab & comparison & vbTab & EvolModel & vbTab & _
-                                                        NL_Str & vbTab & _
+                                                        NL & vbTab & _
                                                         NIndsSim & vbTab & _
                                                         "Ds" & vbTab & _
                                                         Format(DsValue, "0.000000") & vbTab & _
-                                                        S12c & vbCrLf)
+                                                        DsBest & vbCrLf)
 
                     ' theta
                     FileProcedures.Files_WriteToFile(FileName, currentDateTime & vbTab & "Random3" & vbTab & comparison & vbTab & EvolModel & vbTab & _
-                         NL_Str & vbTab & _
+                         NL & vbTab & _
                          NIndsSim & vbTab & _
                          "Theta" & vbTab & _
                          Format(ThetaValue, "0.000000") & vbTab & _
-                         S13a & vbCrLf)
+                         ThetaBest & vbCrLf)
 
 ' A GoTo to here drops every row for the current cell and moves on to the next toNl.
 skippopcalculation:
@@ -1065,17 +1064,17 @@ skippopcalculation:
         Dim AvgRelErr As Double
         Dim trio(2) As Integer
         Dim R1, C2, C3 As Integer
-        Dim nLoci As Integer
+        Dim LastIndex As Integer
         Dim i As Integer
 
         trio = New Integer() {-1, -1, -1}
         ' UBound gives the highest index, not the row count, so an 8×8 matrix passes 7.
-        nLoci = UBound(DActual, 1)
+        LastIndex = UBound(DActual, 1)
 
         ' trio starts at {-1, -1, -1}, and the end is detected when NextCombination puts -1 back
         ' in trio(0).
         Do
-            Sorting.NextCombination(trio, nLoci, 3)
+            Sorting.NextCombination(trio, LastIndex, 3)
             If (trio(0) = -1) Then Exit Do
 
             R1 = trio(0)
@@ -1134,7 +1133,7 @@ skippopcalculation:
             Exit Sub
         End If
 
-        Dim theta As Double(,) = mGenepop.Ds()
+        Dim Ds As Double(,) = mGenepop.Ds()
         Dim DsWithinCLA As Double
         Dim DsWithinMIS As Double
         Dim DsBetweenCLAAndMIS As Double
@@ -1144,7 +1143,7 @@ skippopcalculation:
         Dim R1, C2 As Integer
         Dim n As Integer
         Dim Genotypes As CGenotypesInSamples
-        Dim thetaBootstrapped As Double(,)
+        Dim DsBootstrapped As Double(,)
         Dim p As Integer
 
         ' Clears the log so it holds only this run's 10000 rows, one per bootstrap.
@@ -1157,7 +1156,7 @@ skippopcalculation:
         For R1 = 0 To 6
             For C2 = R1 + 1 To 7
                 n += 1
-                DsWithinCLA += theta(R1, C2)
+                DsWithinCLA += Ds(R1, C2)
 
             Next C2
         Next R1
@@ -1169,7 +1168,7 @@ skippopcalculation:
         For R1 = 8 To 15
             For C2 = R1 + 1 To 16
                 n += 1
-                DsWithinMIS += theta(R1, C2)
+                DsWithinMIS += Ds(R1, C2)
 
             Next C2
         Next R1
@@ -1180,7 +1179,7 @@ skippopcalculation:
         For R1 = 0 To 7
             For C2 = 8 To 16
                 n += 1
-                DsBetweenCLAAndMIS += theta(R1, C2)
+                DsBetweenCLAAndMIS += Ds(R1, C2)
 
             Next C2
         Next R1
@@ -1194,7 +1193,7 @@ skippopcalculation:
             Genotypes.BootstrapOverLoci(mGenepop)
 
             ' find Ds
-            thetaBootstrapped = Genotypes.Ds()
+            DsBootstrapped = Genotypes.Ds()
 
             ' The bootstrap sums are reused on every pass, so each one is reset before summing.
             n = 0
@@ -1202,7 +1201,7 @@ skippopcalculation:
             For R1 = 0 To 6
                 For C2 = R1 + 1 To 7
                     n += 1
-                    DsWithinCLA_Bootstrapped += thetaBootstrapped(R1, C2)
+                    DsWithinCLA_Bootstrapped += DsBootstrapped(R1, C2)
 
                 Next C2
             Next R1
@@ -1215,7 +1214,7 @@ skippopcalculation:
             For R1 = 8 To 15
                 For C2 = R1 + 1 To 16
                     n += 1
-                    DsWithinMIS_Bootstrapped += thetaBootstrapped(R1, C2)
+                    DsWithinMIS_Bootstrapped += DsBootstrapped(R1, C2)
 
                 Next C2
             Next R1
@@ -1227,7 +1226,7 @@ skippopcalculation:
             For R1 = 0 To 7
                 For C2 = 8 To 16
                     n += 1
-                    DsBetweenCLAAndMIS_Bootstrapped += thetaBootstrapped(R1, C2)
+                    DsBetweenCLAAndMIS_Bootstrapped += DsBootstrapped(R1, C2)
 
                 Next C2
             Next R1
@@ -1318,14 +1317,14 @@ skippopcalculation:
 
         Dim folder As String = "SinglePopAsc"
         Dim i As Integer
-        Dim NIndsPerPop As Integer = 32
+        Dim NGenesPerSample As Integer = 32
 
         Dim d12, d14 As Double
         Dim avgS As Double
         Dim Db As Double(,)
         Dim ih As CIsolationHistory
         Dim genotypes As CGenotypesInSamples
-        Dim nLociPerSample As Integer() = New Integer() {100, 3200}
+        Dim SplitTimes As Integer() = New Integer() {100, 3200}
 
 
         ' to test absolute ascertainment bias
@@ -1336,9 +1335,9 @@ skippopcalculation:
 
             ih = New CIsolationHistory
             ih.AscertainmentPops = ascer
-            ' Four populations with NIndsPerPop per sample and the "SNP_ASC" model. nLociPerSample
+            ' Four populations with NGenesPerSample per sample and the "SNP_ASC" model. SplitTimes
             ' supplies the two values {100, 3200}.
-            ih.MakeIsoHist_PerfectBifurcatingTree(4, 2000, 96, NIndsPerPop, "SNP_ASC", 999, nLociPerSample)
+            ih.MakeIsoHist_PerfectBifurcatingTree(4, 2000, 96, NGenesPerSample, "SNP_ASC", 999, SplitTimes)
 
             genotypes = New CGenotypesInSamples
             genotypes.SimulateCoalescentData_Isolation(ih)
@@ -1708,7 +1707,7 @@ skippopcalculation:
 
         Dim genotypeBootstrap As CGenotypesInSamples
         Dim Tree As UnrootedTree
-        Dim DsBootsrapped As Double(,)
+        Dim DsBootstrapped As Double(,)
 
         strBuilder.Append("#NEXUS" + vbCrLf)
         strBuilder.AppendLine()
@@ -1734,8 +1733,8 @@ skippopcalculation:
             genotypeBootstrap = New CGenotypesInSamples
             Tree = New UnrootedTree
             genotypeBootstrap.BootstrapOverLoci(mGenepop)
-            DsBootsrapped = genotypeBootstrap.Ds()
-            Tree.UseDataFromArrays(mGenepop.PopIDs, DsBootsrapped)
+            DsBootstrapped = genotypeBootstrap.Ds()
+            Tree.UseDataFromArrays(mGenepop.PopIDs, DsBootstrapped)
             Tree.MakeTreeNJ(False)
 
             strBuilder.Append("UTREE * Bootstrap" & BootstrapInd.ToString & " = " & Tree.NexusToString & ";" + vbCrLf)
